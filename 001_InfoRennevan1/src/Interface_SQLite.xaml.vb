@@ -1,0 +1,10 @@
+''' <summary>
+''' Holds only the nested InterfaceSection enum and has no other members.
+''' </summary>
+Public Class SectionCategory
+    Enum InterfaceSection
+        Status
+        Transfer
+    End Enum
+
+End Class
