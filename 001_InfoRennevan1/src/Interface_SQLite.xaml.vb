@@ -3,8 +3,9 @@
 ''' </summary>
 Public Class SectionCategory
     Enum InterfaceSection
-        Status
+        ServiceStatus
         Transfer
+        All
     End Enum
 
 End Class

@@ -431,7 +431,7 @@ Public Class InfoRennevanBackgroundService
 
                     FTPManager.SetLocalPwdFilePath(pwdFile)
 
-                    Dim clientName As String = GSFClientConfigManager.GetClientNameFromPwdFile(pwdFile)
+                    Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(pwdFile)
                     Dim remoteDir = $"/HPR/{machineName}"
 
                     Dim cts As New CancellationTokenSource()

@@ -23,7 +23,7 @@ Public Class MainWindow
     Private isInitializing As Boolean = True
     Private isClosing As Boolean = False
     Private _isUploadingFlag As Integer = 0
-    Private licenseManager As LicenseManager = LicenseManager.Instance("infotete")
+    Private licenseManager As GSFLicense.LicenseManager = GSFLicense.LicenseManager.Instance("infotete")
 
     'Component instances
     Private _serviceManager As ServiceManager
@@ -180,7 +180,7 @@ Public Class MainWindow
             _uiContentController.HandleConfigurationSave(isFolder, shared_settings)
             _uiContentController.RefreshBy(SectionCategory.InterfaceSection.All, New ClientInfo())
 
-            PortailGSFManager.SetHostByKeyword(GSFClientConfigManager.GetHostTypeFrom(shared_settings.PwdFilePath))
+            PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(shared_settings.PwdFilePath))
 
             MessageBox.Show(GetLocalizedString("ConfigurationSavedSuccess"),
                            GetLocalizedString("Success"),

@@ -210,7 +210,7 @@ Public Class ServiceStatus
     Public Sub UpdateUICurrentActiveClient()
         ' The password file path comes from saved settings, not from the text box. An edited but
         ' unsaved path therefore changes the client shown only after saving.
-        Dim clientName As String = GSFClientConfigManager.GetClientNameFromPwdFile(SharedSettings.Load().PwdFilePath)
+        Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(SharedSettings.Load().PwdFilePath)
 
         ' Only Nothing hides the labels. An empty name still shows both labels, with empty
         ' content.

@@ -43,7 +43,7 @@ Public Class SetupSection
 
             If Not String.IsNullOrEmpty(settings.PwdFilePath) Then
                 _configView.PwdFileTextBox.Text = settings.PwdFilePath
-                PortailGSFManager.SetHostByKeyword(GSFClientConfigManager.GetHostTypeFrom(settings.PwdFilePath))
+                PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(settings.PwdFilePath))
             End If
 
             If Not String.IsNullOrEmpty(settings.LoggingInstructionPath) Then

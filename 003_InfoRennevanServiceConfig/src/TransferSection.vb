@@ -6,7 +6,7 @@ Imports System.Threading.Tasks
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
-Imports VALVOBEXLicense
+Imports GSFLicense
 Imports Info_Rennevan_1
 Imports Info_Rennevan_1.FTP
 Imports Info_Rennevan_1.Helpers
@@ -36,20 +36,20 @@ Public Class TransferSection
     ''' <summary>
     ''' Clears the text as it is shown, so a status from an earlier upload does not reappear.
     ''' </summary>
-    Public Sub ActivateStatusText() Implements IUIActions.ActivateStatusText
+    Public Sub ActivateStatusText()
         _configView.StatusOfUploadEvent.Visibility = Visibility.Visible
         UpdateUploadStatusAction("")
     End Sub
 
-    Public Sub DeactivateStatusText() Implements IUIActions.DeactivateStatusText
+    Public Sub DeactivateStatusText()
         _configView.StatusOfUploadEvent.Visibility = Visibility.Collapsed
     End Sub
 
-    Public Sub UpdateUploadStatusAction(value As String) Implements IUIActions.UpdateUploadStatusAction
+    Public Sub UpdateUploadStatusAction(value As String)
         _configView.StatusOfUploadEvent.Text = value
     End Sub
 
-    Public Sub UpdateManualSendBtnState(value As Boolean) Implements IUIActions.UpdateManualSendBtnState
+    Public Sub UpdateManualSendBtnState(value As Boolean)
         _configView.SendNowButton.IsEnabled = value
     End Sub
 
@@ -210,7 +210,7 @@ Public Class TransferSection
             If valvobexPortalIsReachable Then
                 _configView.MachineFilesDownloadProgress.Visibility = Visibility.Visible
 
-                Await FTP.FTPManager.DownloadMachineFiles(sharedSettings, machineFilesDownloadProgressAction, downloadInfoText, informUserAction, lastDocumentDownloadedAction, lastPrixDownloadedAction)
+                Await FTP.FTPManager.DownloadMachineFiles(Info_Rennevan_1.SharedSettings.Load(), machineFilesDownloadProgressAction, downloadInfoText, informUserAction, lastDocumentDownloadedAction, lastPrixDownloadedAction)
             Else
                 MessageBox.Show(GetLocalizedString("VALVOBEXPortalUnreachable"),
                                 GetLocalizedString("ValidationError"), MessageBoxButton.OK,

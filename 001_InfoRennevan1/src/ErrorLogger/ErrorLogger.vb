@@ -40,7 +40,7 @@ Public Class ErrorLogger
             Dim settings As SharedSettings = SharedSettings.Load()
             ' Runs inside the Try, so a failure loading settings or the client name means no entry
             ' is written and Nothing is returned.
-            Dim clientName As String = GSFClientConfigManager.GetClientNameFromPwdFile(settings.PwdFilePath)
+            Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(settings.PwdFilePath)
 
             ' Check and clear log file if it exceeds size limit
             CheckAndClearLogFileIfNeeded(logFilePath)
@@ -175,16 +175,16 @@ Public Class ErrorLogger
             For Each legacyFile As String In legacyFiles
                 ' Per-file Try so one locked or undeletable file does not stop the rest.
                 Try
-                    ' Use Regex to verify the 17-character timestamp in error_YYYY-MM-DD_HH-mm-ss.log
+                    ' Use Regex to verify the 19-character timestamp in error_YYYY-MM-DD_HH-mm-ss.log
                     ' This is more reliable than just checking length and prefix
                     Dim fileName As String = Path.GetFileName(legacyFile)
 
-                    ' 27 = 6 for "error_" + 17 for the timestamp + 4 for ".log"; AndAlso checks
-                    ' the length first, so Substring(6, 17) cannot run past the end.
-                    If fileName.Length = 27 AndAlso
+                    ' 29 = 6 for "error_" + 19 for the timestamp + 4 for ".log"; AndAlso checks
+                    ' the length first, so Substring(6, 19) cannot run past the end.
+                    If fileName.Length = 29 AndAlso
                        fileName.StartsWith("error_") AndAlso
                        fileName.EndsWith(".log") AndAlso
-                       System.Text.RegularExpressions.Regex.IsMatch(fileName.Substring(6, 17), "^\d{4}-\d{2}-\d{2}_\d{2}-\d{2}-\d{2}$") Then
+                       System.Text.RegularExpressions.Regex.IsMatch(fileName.Substring(6, 19), "^\d{4}-\d{2}-\d{2}_\d{2}-\d{2}-\d{2}$") Then
                         ' Delete the legacy timestamped log file
                         File.Delete(legacyFile)
                     End If

@@ -44,6 +44,66 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property MachineName() As String
+            Get
+                Return CType(Me("MachineName"),String)
+            End Get
+            Set
+                Me("MachineName") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property PortailVALVOBEXUsername() As String
+            Get
+                Return CType(Me("PortailVALVOBEXUsername"),String)
+            End Get
+            Set
+                Me("PortailVALVOBEXUsername") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property PortailVALVOBEXPassword() As String
+            Get
+                Return CType(Me("PortailVALVOBEXPassword"),String)
+            End Get
+            Set
+                Me("PortailVALVOBEXPassword") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("portal.example")>  _
+        Public Property PortailVALVOBEXEnvironment() As String
+            Get
+                Return CType(Me("PortailVALVOBEXEnvironment"),String)
+            End Get
+            Set
+                Me("PortailVALVOBEXEnvironment") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property PortailVALVOBEXLastPWD() As String
+            Get
+                Return CType(Me("PortailVALVOBEXLastPWD"),String)
+            End Get
+            Set
+                Me("PortailVALVOBEXLastPWD") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

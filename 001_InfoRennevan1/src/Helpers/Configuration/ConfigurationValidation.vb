@@ -169,13 +169,16 @@ Namespace Helpers.Configuration
         End Function
 
         ''' <summary>
-        ''' A blank or whitespace-only path gives PWD_FILE_UNCONFIGURED. Any other failure code
-        ''' comes from FilesValidation.ValidatePwdFileContent.
+        ''' A blank or whitespace-only path gives PWD_FILE_UNCONFIGURED and a missing file
+        ''' PWD_FILE_NOT_FOUND. Any other failure code comes from FilesValidation.ValidatePwdFileContent.
         ''' </summary>
         Private Shared Function PwdValidation(ByVal path As String, ByRef issueDetected As String) As Boolean
             Dim errorKeyWord As String = String.Empty
             If String.IsNullOrWhiteSpace(path) Then
                 issueDetected = PWD_FILE_UNCONFIGURED
+                Return False
+            ElseIf Not File.Exists(path) Then
+                issueDetected = PWD_FILE_NOT_FOUND
                 Return False
             ElseIf Not FilesValidation.ValidatePwdFileContent(path, errorKeyWord) Then
                 issueDetected = errorKeyWord

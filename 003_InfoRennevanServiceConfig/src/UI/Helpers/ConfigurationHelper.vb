@@ -32,7 +32,7 @@ Public Class ConfigurationHelper
                     PwdFileTextBox.Text = settings.PwdFilePath
                     ' The portal host is set only when a password file path is stored. Its keyword
                     ' comes from that path, so the host follows the loaded file.
-                    PortailGSFManager.SetHostByKeyword(GSFClientConfigManager.GetHostTypeFrom(settings.PwdFilePath))
+                    PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(settings.PwdFilePath))
                 End If
 
                 If Not String.IsNullOrEmpty(settings.LoggingInstructionPath) Then

@@ -65,8 +65,7 @@ Public Class UIContentController
     End Sub
 
     ''' <summary>
-    ''' Only the status and transfer sections can be refreshed this way. Any other section value
-    ''' does nothing.
+    ''' Only the status and transfer sections can be refreshed this way; All refreshes both.
     ''' </summary>
     Public Sub RefreshFullSectionBy(section As SectionCategory.InterfaceSection)
         Select Case section
@@ -74,16 +73,22 @@ Public Class UIContentController
                 _serviceStatusSection.Refresh()
             Case SectionCategory.InterfaceSection.transfer
                 _transferSection.Refresh()
+            Case SectionCategory.InterfaceSection.All
+                _serviceStatusSection.Refresh()
+                _transferSection.Refresh()
         End Select
     End Sub
 
     ''' <summary>
-    ''' Only the transfer section supports refreshing a single sub-section. Other sections are
-    ''' ignored.
+    ''' Only the transfer section, or both the status and transfer sections for All, get the
+    ''' sub-section; each refreshes only the sub-sections it knows.
     ''' </summary>
     Public Sub RefreshBy(section As SectionCategory.InterfaceSection, subSection As Info_Rennevan_1.UISubSections)
         Select Case section
             Case SectionCategory.InterfaceSection.transfer
+                _transferSection.RefreshSubSection(subSection)
+            Case SectionCategory.InterfaceSection.All
+                _serviceStatusSection.RefreshSubSection(subSection)
                 _transferSection.RefreshSubSection(subSection)
         End Select
     End Sub
