@@ -1,0 +1,44 @@
+Imports System.IO
+Imports Info_Rennevan_1
+Imports Info_Rennevan_1.FTP
+Imports Xunit
+
+''' <summary>
+''' Error reporting: Logs/error.log beside the program, legacy logs cleaned, the log sent to
+''' /HPR/{machine}/logs.
+''' </summary>
+Public Class ErrorLoggerTests
+    Private ReadOnly _logsFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs")
+
+    <Fact>
+    Public Async Function LogAndUploadError_AppendsTheEntry_AndSendsTheLogToTheMachine() As Task
+        Dim machine = NewMachineName()
+        Dim context = "Test context " & Guid.NewGuid().ToString("N")
+        ' Right after a start no PWD file is set: the one of the shared settings is used.
+        FTPManager.SetLocalPwdFilePath(Nothing)
+        Dim settings As New SharedSettings With {.MachineName = machine, .PwdFilePath = WritePwdFile(NewFolder())}
+        settings.Save()
+
+        Await ErrorLogger.ErrorLogger.LogAndUploadError(New InvalidOperationException("Disk full"), machine, context)
+
+        Dim entry = File.ReadAllText(Path.Combine(_logsFolder, "error.log"))
+        Assert.Contains($"Context: {context}", entry)
+        Assert.Contains("User: Client Test", entry)
+        Using server = OpenServer()
+            Assert.Contains(context, server.ReadAllText($"/HPR/{machine}/logs/error.log"))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub CleanupLegacyLogFiles_RemovesOnlyTimestampedLogsAndUploadMarkers()
+        Dim timestamped = WriteFile(Path.Combine(_logsFolder, "error_2024-01-31_08-15-00.log"), "old")
+        Dim marker = WriteFile(Path.Combine(_logsFolder, "error_2024-01-31_08-15-00.log.uploaded"), "")
+        Dim otherLog = WriteFile(Path.Combine(_logsFolder, "error_kept.log"), "kept")
+
+        ErrorLogger.ErrorLogger.CleanupLegacyLogFiles()
+
+        Assert.False(File.Exists(timestamped))
+        Assert.False(File.Exists(marker))
+        Assert.True(File.Exists(otherLog))
+    End Sub
+End Class
