@@ -22,7 +22,7 @@ Public Class Application
     Private _licenseManager As LicenseManager = LicenseManager.Instance("infotete")
     Private serviceManager As Info_Rennevan_1.Service.ServiceManager
     Private configFilePath As String = ""
-    Public Shared licenceValid As Boolean = True
+    Public Shared licenceValid As Boolean = False
 
     Public Shared compiledDate As DateTime = #08/12/2026#
 

@@ -59,12 +59,8 @@ Public Class ConfigurationTests
     ''' </summary>
     <Fact>
     Public Sub UpdateOrAddSetting_AddsANewKey_AndChangesAnExistingOne()
-        Dim repoRoot = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not Directory.Exists(Path.Combine(repoRoot.FullName, "002_InfoRennevanService"))
-            repoRoot = repoRoot.Parent
-        End While
         Dim doc As New XmlDocument()
-        doc.Load(Path.Combine(repoRoot.FullName, "002_InfoRennevanService", "src", "App.config"))
+        doc.Load(RepoFolder("002_InfoRennevanService", "src", "App.config"))
         Dim appSettings = doc.SelectSingleNode("//appSettings")
         Dim manager As New ServiceManager(Nothing)
 

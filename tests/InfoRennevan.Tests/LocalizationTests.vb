@@ -21,11 +21,7 @@ Public Class LocalizationTests
         {"Ready", "Ready", "Prêt"}}
 
     Private Shared Function LookedUpKeys() As List(Of String)
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(dir.FullName, "003_InfoRennevanServiceConfig"))
-            dir = dir.Parent
-        Loop
-        Dim src = Path.Combine(dir.FullName, "003_InfoRennevanServiceConfig", "src")
+        Dim src = RepoFolder("003_InfoRennevanServiceConfig", "src")
         Dim keys As New List(Of String)(RuntimeKeys)
         For Each file In Directory.GetFiles(src, "*.vb", SearchOption.AllDirectories)
             For Each m As Match In Regex.Matches(IO.File.ReadAllText(file), "(?:GetLocalizedString|GetString)\(\s*""([^""]+)""")

@@ -19,6 +19,17 @@ Friend Module TestFiles
         Return folder
     End Function
 
+    ''' <summary>
+    ''' A folder of the repository, found above the test output.
+    ''' </summary>
+    Friend Function RepoFolder(ParamArray parts As String()) As String
+        Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until Directory.Exists(Path.Combine(root.FullName, "003_InfoRennevanServiceConfig"))
+            root = root.Parent
+        Loop
+        Return Path.Combine({root.FullName}.Concat(parts).ToArray())
+    End Function
+
     Friend Function NewMachineName() As String
         Return "T" & Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function

@@ -185,8 +185,7 @@ Namespace FTP
                 .ToList()
             Dim sentNames As New List(Of String)
 
-            Dim client As SftpClient = CreateClient()
-            Using client
+            Using client = CreateClient()
                 Dim connectionHelper As New FtpConnectionHelper(client, progress, statusText)
                 connectionHelper.SFTP_ConnectingAction()
                 Await Task.Run(Sub() client.Connect(), token)
