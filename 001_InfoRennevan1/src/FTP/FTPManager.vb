@@ -179,9 +179,9 @@ Namespace FTP
         Public Shared Async Function UploadFolder(folder As String, remoteDir As String, progress As Action(Of Integer),
                                                   token As CancellationToken, machineName As String, clientName As String,
                                                   resourceLookup As Func(Of String, String), statusText As Action(Of String)) As Task(Of Integer)
-            Dim historyFolder = Path.Combine(folder, HISTORY_SUBFOLDER) & Path.DirectorySeparatorChar
+            Dim historyFolder = Path.GetFullPath(Path.Combine(folder, HISTORY_SUBFOLDER)) & Path.DirectorySeparatorChar
             Dim localFiles = Directory.GetFiles(folder, "*", SearchOption.AllDirectories) _
-                .Where(Function(f) Not Path.GetFullPath(f).StartsWith(Path.GetFullPath(historyFolder), StringComparison.OrdinalIgnoreCase)) _
+                .Where(Function(f) Not Path.GetFullPath(f).StartsWith(historyFolder, StringComparison.OrdinalIgnoreCase)) _
                 .ToList()
             Dim sentNames As New List(Of String)
 
@@ -244,13 +244,14 @@ Namespace FTP
 
             Using client = Await ConnectAsync(CancellationToken.None)
                 Dim remoteFiles = Await Task.Run(Function() ListRemoteFolder(client, remoteDir))
-                Dim wantedFiles = remoteFiles.Where(Function(f) f.IsRegularFile AndAlso
-                                                        SendFilesAtHelper.SetFolderToSendTo(settings, f.Name) <> "" AndAlso
-                                                        FilesValidation.FileNeedsToBeDownloaded(New KeyValuePair(Of String, Long)(f.Name, f.Length),
-                                                                                               SendFilesAtHelper.SetFolderToSendTo(settings, f.Name))).ToList()
+                Dim wantedFiles = remoteFiles.Where(Function(f) f.IsRegularFile) _
+                    .Select(Function(f) (RemoteFile:=f, LocalFolder:=SendFilesAtHelper.SetFolderToSendTo(settings, f.Name))) _
+                    .Where(Function(w) w.LocalFolder <> "" AndAlso
+                               FilesValidation.FileNeedsToBeDownloaded(New KeyValuePair(Of String, Long)(w.RemoteFile.Name, w.RemoteFile.Length), w.LocalFolder)) _
+                    .ToList()
                 For index = 0 To wantedFiles.Count - 1
-                    Dim remoteFile = wantedFiles(index)
-                    Dim localPath = Path.Combine(SendFilesAtHelper.SetFolderToSendTo(settings, remoteFile.Name), remoteFile.Name)
+                    Dim remoteFile = wantedFiles(index).RemoteFile
+                    Dim localPath = Path.Combine(wantedFiles(index).LocalFolder, remoteFile.Name)
                     Await Task.Run(Sub()
                                        Using stream = File.Create(localPath)
                                            client.DownloadFile(remoteFile.FullName, stream)
