@@ -13,6 +13,9 @@ Public Class LocalizationTests
         "ConnectingToSFTP", "ConnectedToSFTP", "OpeningRemoteFolder", "ConnectionSFTPReady",
         "DownloadMachineFiles", "Validations", "DownloadFilesReceived", "DownloadNoNewFiles"}
 
+    ' Keys whose English text is the key itself.
+    Private Shared ReadOnly EnglishTextIsKey As String() = {"Error", "Last", "Ready", "Refresh", "Success"}
+
     Private Shared ReadOnly StatusTexts As String(,) = {
         {"StatusChecking", "Checking...", "Vérification..."},
         {"StatusNotInstalled", "Not Installed", "Non installé"},
@@ -56,7 +59,10 @@ Public Class LocalizationTests
         Try
             For Each language In {"en", "fr"}
                 manager.SetLanguage(language)
-                Dim missing = keys.Where(Function(k) String.IsNullOrEmpty(manager.GetString(k))).ToList()
+                ' A key with no text comes back as itself.
+                Assert.Equal("NoSuchTextKey", manager.GetString("NoSuchTextKey"))
+                Dim missing = keys.Where(Function(k) manager.GetString(k) = k AndAlso
+                                             Not (language = "en" AndAlso EnglishTextIsKey.Contains(k))).ToList()
                 Assert.True(missing.Count = 0, $"{language} misses: {String.Join(", ", missing)}")
             Next
             For i = 0 To StatusTexts.GetLength(0) - 1

@@ -55,9 +55,9 @@ Namespace Localization
 
         Public Function GetString(key As String) As String
             Try
-                ' An absent key yields Nothing; the key itself comes back only when the lookup
-                ' throws, e.g. when no resource set can be found.
-                Return _resourceManager.GetString(key, Threading.Thread.CurrentThread.CurrentUICulture)
+                ' An absent key, for which the lookup gives Nothing, and a lookup that throws, e.g.
+                ' when no resource set can be found, both give the key itself.
+                Return If(_resourceManager.GetString(key, Threading.Thread.CurrentThread.CurrentUICulture), key)
             Catch ex As Exception
                 ' Fallback to key if translation is not found
                 Return key
