@@ -177,7 +177,8 @@ Public Class MainWindow
     Private Sub SaveConfig_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim shared_settings As SharedSettings = New SharedSettings()
-            _uiContentController.HandleConfigurationSave(isFolder, shared_settings)
+            ' A refused or failed save has already shown its own message.
+            If Not _uiContentController.HandleConfigurationSave(isFolder, shared_settings) Then Return
             _uiContentController.RefreshBy(SectionCategory.InterfaceSection.All, New ClientInfo())
 
             PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(shared_settings.PwdFilePath))

@@ -74,9 +74,10 @@ Public Class SetupSection
     End Sub
 
     ''' <summary>
-    ''' On success the caller's isFolder is set to True.
+    ''' On success the caller's isFolder is set to True and True is returned. A refused or failed
+    ''' save shows its own message and returns False.
     ''' </summary>
-    Public Sub SaveConfigAction(ByRef isFolder As Boolean, ByRef sharedSettings As SharedSettings)
+    Public Function SaveConfigAction(ByRef isFolder As Boolean, ByRef sharedSettings As SharedSettings) As Boolean
         Try
             Dim validationErrors As New List(Of String)()
             ' The validator fills validationErrors with localization keys, not display text.
@@ -98,7 +99,7 @@ Public Class SetupSection
                                     MessageBoxButton.OK,
                                     MessageBoxImage.Warning)
                 Next
-                Return
+                Return False
             End If
             ' A valid result can still report errors. These are treated as a machine-name warning
             ' only, and saving goes on.
@@ -158,6 +159,7 @@ Public Class SetupSection
 
                 End Try
             End If
+            Return True
 
         Catch ex As Exception
             ' Steps already done are not undone. For example, the JSON settings can be saved while
@@ -168,8 +170,9 @@ Public Class SetupSection
                                    MessageBoxButton.OK,
                                    MessageBoxImage.Error)
             _configView.StatusBarText.Text = _localizationManager.GetString("ErrorSavingConfigurationStatus")
+            Return False
         End Try
-    End Sub
+    End Function
 
     Public Sub LanguageChangeUpdate() Implements IUIActions.LanguageChangeUpdate
         _configView.FolderFileLabel.Content = GetLocalizedString("FolderFileToUpload")

@@ -111,11 +111,11 @@ Public Class UIContentController
 
     ''' <summary>
     ''' Both arguments are passed ByRef to the setup section, so any value it assigns reaches the
-    ''' caller.
+    ''' caller. Returns whether the settings were saved.
     ''' </summary>
-    Public Sub HandleConfigurationSave(ByRef isFolder As Boolean, ByRef sharedSettings As SharedSettings)
-        _configuration_setup.SaveConfigAction(isFolder, sharedSettings)
-    End Sub
+    Public Function HandleConfigurationSave(ByRef isFolder As Boolean, ByRef sharedSettings As SharedSettings) As Boolean
+        Return _configuration_setup.SaveConfigAction(isFolder, sharedSettings)
+    End Function
 
     Public Sub HandleServiceStart(serviceManager As ServiceManager)
         _serviceStatusSection.ServiceStartAction(serviceManager)
