@@ -22,9 +22,9 @@ Private Sub Application_DispatcherUnhandledException(sender As Object, e As Syst
         ' Try to get MachineName for error logging
         Dim machineName As String = String.Empty
         Try
-            ' If reading the setting throws, the name stays empty and the error is shown but
-            ' not logged.
-            machineName = My.Settings.Default.MachineName
+            ' The machine name the configuration tool saved in the shared settings. If reading it
+            ' throws, the name stays empty and the error is shown but not logged.
+            machineName = SharedSettings.Load().MachineName
         Catch
             ' If MachineName is not set, use a default
         End Try

@@ -48,18 +48,6 @@ Namespace My
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("")>  _
-        Public Property MachineName() As String
-            Get
-                Return CType(Me("MachineName"),String)
-            End Get
-            Set
-                Me("MachineName") = value
-            End Set
-        End Property
-        
-        <Global.System.Configuration.UserScopedSettingAttribute(),  _
-         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
         Public Property PortailVALVOBEXUsername() As String
             Get
                 Return CType(Me("PortailVALVOBEXUsername"),String)
