@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Info_Rennevan_1
 Imports Info_Rennevan_1.FTP
 Imports Xunit
@@ -9,6 +10,7 @@ Imports Xunit
 ''' </summary>
 Public Class ErrorLoggerTests
     Private ReadOnly _logsFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs")
+    Private ReadOnly _logFile As String = Path.Combine(_logsFolder, "error.log")
 
     <Fact>
     Public Async Function LogAndUploadError_AppendsTheEntry_AndSendsTheLogToTheMachine() As Task
@@ -21,7 +23,7 @@ Public Class ErrorLoggerTests
 
         Await ErrorLogger.ErrorLogger.LogAndUploadError(New InvalidOperationException("Disk full"), machine, context)
 
-        Dim entry = File.ReadAllText(Path.Combine(_logsFolder, "error.log"))
+        Dim entry = File.ReadAllText(_logFile)
         Assert.Contains($"Context: {context}", entry)
         Assert.Contains("User: Client Test", entry)
         Using server = OpenServer()
@@ -40,5 +42,26 @@ Public Class ErrorLoggerTests
         Assert.False(File.Exists(timestamped))
         Assert.False(File.Exists(marker))
         Assert.True(File.Exists(otherLog))
+    End Sub
+
+    <Fact>
+    Public Sub SharedSettingsLoad_OfAFileThatIsNotJson_LogsTheFailureOnceAndGivesDefaults()
+        Dim configPath = SharedSettings.GetConfigurationPath()
+        Dim stored = If(File.Exists(configPath), File.ReadAllText(configPath), Nothing)
+        Dim entries = Function() If(File.Exists(_logFile), Regex.Matches(File.ReadAllText(_logFile), "Context: SharedSettings Load").Count, 0)
+        Try
+            File.WriteAllText(configPath, "{ not json")
+            Dim before = entries()
+
+            Dim settings = SharedSettings.Load()
+            Assert.Null(settings.MachineName)
+            Assert.Equal("Auto", settings.ServiceMode)
+            Assert.Equal(before + 1, entries())
+            ' The configuration tool's own copy logs through the same logger.
+            Assert.Equal("Auto", Info_Rennevan_ServiceConfig.SharedSettings.Load().ServiceMode)
+            Assert.Equal(before + 2, entries())
+        Finally
+            If stored Is Nothing Then File.Delete(configPath) Else File.WriteAllText(configPath, stored)
+        End Try
     End Sub
 End Class

@@ -16,6 +16,11 @@ Public Class ErrorLogger
     ''' Evaluates to 5 * 1,048,576 = 5,242,880 bytes; the Long operand keeps the product in Long.
     ''' </summary>
     Private Shared ReadOnly MAX_LOG_FILE_SIZE_BYTES As Long = MAX_LOG_FILE_SIZE_MB * BYTES_PER_MB
+    ''' <summary>
+    ''' Set while this thread writes an entry. SharedSettings.Load logs its own failures here, and
+    ''' LogError loads those settings, so a failure there must not be logged again from within.
+    ''' </summary>
+    <ThreadStatic> Private Shared _writingEntry As Boolean
 
     ' Returns the path of the log file, or Nothing if an error occurred
 
@@ -28,6 +33,8 @@ Public Class ErrorLogger
     ''' <param name="machineName">The machine name associated with the error.</param>
     Public Shared Function LogError(ex As Exception, Optional context As String = "",
                                     Optional machineName As String = "") As String
+        If _writingEntry Then Return Nothing
+        _writingEntry = True
         Try
             ' Get the application's base directory and create Logs folder
             Dim logFolderPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, LOG_FOLDER_NAME)
@@ -108,6 +115,8 @@ Public Class ErrorLogger
             ' Ensure the error logging mechanism itself doesn't cause application termination.
             ' Swallow the exception to prevent further crashes.
             Return Nothing
+        Finally
+            _writingEntry = False
         End Try
     End Function
 
