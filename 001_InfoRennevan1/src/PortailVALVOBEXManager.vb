@@ -107,25 +107,27 @@ Public Class PortailVALVOBEXManager
 
     ''' <summary>
     ''' The setting is parsed case-insensitively as an Environment member name or number. Any other
-    ''' text throws ArgumentException.
+    ''' text, such as the default "portal.example", is itself the host.
     ''' </summary>
     Public Shared ReadOnly Property Host As String
         Get
             Dim environmentName As String = My.Settings.Default.PortailVALVOBEXEnvironment
-            Return PortailVALVOBEXManager.Host(CType([Enum].Parse(GetType(Environment), environmentName, True), Environment))
+            Dim parsed As Environment
+            If Not [Enum].TryParse(environmentName, True, parsed) Then Return environmentName
+            Return PortailVALVOBEXManager.Host(parsed)
         End Get
     End Property
 
     ''' <summary>
-    ''' Host names are written into the environment setting. A keyword other than "dev" or "prod"
-    ''' (case-sensitive) leaves it unchanged.
+    ''' Environment names are written into the environment setting, which Host turns into the host.
+    ''' A keyword other than "dev" or "prod" (case-sensitive) leaves it unchanged.
     ''' </summary>
     Public Shared Sub SetHostByKeyword(keyword As String)
         Select Case keyword
             Case DEV_KEYWORD
-                My.Settings.Default.PortailVALVOBEXEnvironment = DEV_HOST
+                My.Settings.Default.PortailVALVOBEXEnvironment = Environment.Dev.ToString()
             Case PROD_KEYWORD
-                My.Settings.Default.PortailVALVOBEXEnvironment = PROD_HOST
+                My.Settings.Default.PortailVALVOBEXEnvironment = Environment.Prod.ToString()
         End Select
     End Sub
 
@@ -209,9 +211,7 @@ Public Class PortailVALVOBEXManager
 
     Public Shared Async Function GetMachineLogin(machineInfo As Objects.Machine.MachineInfoBasedOnFileAssociation) As Task(Of String)
 
-        ' The setting's text is used here as the host name as-is, unlike Host, which parses the
-        ' same setting as an Environment name.
-        Dim host As String = My.Settings.Default.PortailVALVOBEXEnvironment
+        Dim host As String = PortailVALVOBEXManager.Host
         Dim uri As New Uri($"https://{host}/api/Auth/machineLogin")
 
         Dim values As New Dictionary(Of String, String)
@@ -246,7 +246,7 @@ Public Class PortailVALVOBEXManager
     ''' </summary>
     Public Shared Async Function IsPortalReachable() As Task(Of Boolean)
 
-        Dim host As String = My.Settings.Default.PortailVALVOBEXEnvironment
+        Dim host As String = PortailVALVOBEXManager.Host
         Dim uri As New Uri($"https://{host}/api/health")
 
         Try
@@ -264,7 +264,7 @@ Public Class PortailVALVOBEXManager
 
     Public Shared Async Function MachineDownloadedFileUpdate(machineInfo As Objects.Machine.MachineInfoBasedOnFileAssociation) As Task
 
-        Dim host As String = My.Settings.Default.PortailVALVOBEXEnvironment
+        Dim host As String = PortailVALVOBEXManager.Host
 
         ' Each report obtains a fresh machine token. It is set on the message, so the shared
         ' session header is not replaced.
@@ -272,26 +272,27 @@ Public Class PortailVALVOBEXManager
 
         Dim fileName = machineInfo.GetFileName
 
-        Dim uri As New Uri($"https://{host}/api/PriceLists/fileDownloaded?filename={fileName}")
+        Dim uri As New Uri($"https://{host}/api/PriceLists/fileDownloaded?filename={Uri.EscapeDataString(fileName)}")
 
-        Dim requestMessage As New HttpRequestMessage(HttpMethod.Post, uri)
-        requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", headerToken)
+        Using requestMessage As New HttpRequestMessage(HttpMethod.Post, uri)
+            requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", headerToken)
 
-        Dim response = Await _httpClient.SendAsync(requestMessage)
-        Select Case response.StatusCode
-            Case HttpStatusCode.OK
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                Dim responseToken = JsonConvert.DeserializeObject(Of AuthResponse)(responseBody)
-            Case HttpStatusCode.Unauthorized
+            Dim response = Await _httpClient.SendAsync(requestMessage)
+            Select Case response.StatusCode
+                Case HttpStatusCode.OK
+                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
+                    Dim responseToken = JsonConvert.DeserializeObject(Of AuthResponse)(responseBody)
+                Case HttpStatusCode.Unauthorized
 
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
+                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
 
-                Throw New ApplicationException
-            Case Else
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
+                    Throw New ApplicationException
+                Case Else
+                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
 
-                Throw New ApplicationException
-        End Select
+                    Throw New ApplicationException
+            End Select
+        End Using
 
     End Function
 
@@ -314,8 +315,8 @@ Public Class PortailVALVOBEXManager
             response = Await _httpClient.PostAsync(uri, content)
         Catch ex As HttpRequestException
             ' Transport failures from the login surface as ApplicationException, not
-            ' HttpRequestException.
-            Throw New ApplicationException(ex.InnerException.Message)
+            ' HttpRequestException, which is kept as the inner exception.
+            Throw New ApplicationException(ex.InnerException.Message, ex)
         End Try
 
         Select Case response.StatusCode
@@ -384,7 +385,7 @@ Public Class PortailVALVOBEXManager
 
             Try
                 Await SetupToken()
-            Catch ex As HttpRequestException
+            Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex.InnerException Is HttpRequestException
                 If Not String.IsNullOrEmpty(My.Settings.Default.PortailVALVOBEXLastPWD) Then
                     Return My.Settings.Default.PortailVALVOBEXLastPWD
                 Else
@@ -618,8 +619,11 @@ Public Class PortailVALVOBEXManager
                         If Not refreshToken Then
                             Await SetupToken()
                             Await SetWorkEventSettings(True)
+                        Else
+                            Throw New ApplicationException
                         End If
                     Case Else
+                        Throw New ApplicationException
                 End Select
             Catch ex As HttpRequestException
                 Throw New ApplicationException(ex.InnerException.Message)

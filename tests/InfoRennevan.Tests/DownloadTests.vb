@@ -73,7 +73,8 @@ Public Class DownloadTests
     <Fact>
     Public Async Function DownloadMachineFiles_SortsReportsAndDatesTheFiles_ThenFindsNothingNew() As Task
         Dim machine = NewMachineName()
-        Dim settings = SaveSettings(machine, ("prices.apt", "price list"), ("manual.pdf", "document"), ("notes.txt", "other"))
+        Dim settings = SaveSettings(machine, ("prices.apt", "price list"), ("manual.pdf", "document"), ("notes.txt", "other"),
+                                    ("SCAN.PDF", "scanned"), ("EXTRA.APT", "second list"))
         Dim infoTexts As New List(Of String)
         Dim lastDocument As String = Nothing
         Dim lastPrix As String = Nothing
@@ -81,15 +82,16 @@ Public Class DownloadTests
         Await FTPManager.DownloadMachineFiles(settings, Nothing, Sub(text) infoTexts.Add(text), _inform, Sub(d) lastDocument = d, Sub(d) lastPrix = d)
         Await FTPManager.DownloadMachineFiles(SharedSettings.Load(), Nothing, Nothing, _inform, Nothing, Nothing)
 
-        Assert.Equal({"prices.apt"}, FileNames(settings.LoggingInstructionPath))
+        Assert.Equal({"EXTRA.APT", "prices.apt"}, FileNames(settings.LoggingInstructionPath).OrderBy(Function(n) n, StringComparer.Ordinal))
         Assert.Equal("price list", File.ReadAllText(Path.Combine(settings.LoggingInstructionPath, "prices.apt")))
-        Assert.Equal({"manual.pdf"}, FileNames(settings.DocumentsPath))
-        Assert.Equal({$"{machine}{vbTab}prices.apt"}, File.ReadAllLines(_portal.RecordFile).Where(Function(l) l.StartsWith(machine)))
+        Assert.Equal({"SCAN.PDF", "manual.pdf"}, FileNames(settings.DocumentsPath).OrderBy(Function(n) n, StringComparer.Ordinal))
+        Assert.Equal({$"{machine}{vbTab}EXTRA.APT", $"{machine}{vbTab}prices.apt"},
+                     File.ReadAllLines(_portal.RecordFile).Where(Function(l) l.StartsWith(machine)).OrderBy(Function(l) l, StringComparer.Ordinal))
         Dim saved = SharedSettings.Load()
         Assert.Equal(lastDocument, saved.LastDocumentsReceivedAt.ToString())
         Assert.Equal(lastPrix, saved.LastLoggingInstructionReceivedAt.ToString())
-        Assert.Equal({"DownloadMachineFiles", "1/2", "2/2"}, infoTexts)
-        Assert.Equal({"DownloadFilesReceived|DownloadTitle|2", "DownloadNoNewFiles|DownloadTitle|"}, _informed)
+        Assert.Equal({"DownloadMachineFiles", "1/4", "2/4", "3/4", "4/4"}, infoTexts)
+        Assert.Equal({"DownloadFilesReceived|DownloadTitle|4", "DownloadNoNewFiles|DownloadTitle|"}, _informed)
     End Function
 
     <Fact>
@@ -103,5 +105,40 @@ Public Class DownloadTests
         Assert.Equal("second edition", File.ReadAllText(changedDocument))
         Assert.Equal("old", File.ReadAllText(samePriceList))
         Assert.Equal({"DownloadFilesReceived|DownloadTitle|1"}, _informed)
+    End Function
+End Class
+
+''' <summary>
+''' The portal client's host: the environment setting after a PWD file's keyword, and the stored
+''' password when the portal cannot be reached.
+''' </summary>
+Public Class PortalSettingsTests
+    Implements IDisposable
+
+    Private ReadOnly _settings As Info_Rennevan_1.My.MySettings = Info_Rennevan_1.My.MySettings.Default
+    Private ReadOnly _environment As String = _settings.PortailVALVOBEXEnvironment
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _settings.PortailVALVOBEXEnvironment = _environment
+        _settings.PortailVALVOBEXLastPWD = ""
+    End Sub
+
+    <Fact>
+    Public Sub SetHostByKeyword_GivesAHostThatHostCanRead()
+        PortailVALVOBEXManager.SetHostByKeyword("dev")
+        ' Outside the EXAMPLE domain every environment is served by the production host.
+        Assert.Equal("portal.example", PortailVALVOBEXManager.Host)
+    End Sub
+
+    <Fact>
+    Public Async Function GetPWD_WhenThePortalCannotBeReached_ReturnsTheStoredPassword() As Task
+        Dim finder As New TcpListener(IPAddress.Loopback, 0)
+        finder.Start()
+        _settings.PortailVALVOBEXEnvironment = $"localhost:{CType(finder.LocalEndpoint, IPEndPoint).Port}"
+        finder.Stop()
+        _settings.PortailVALVOBEXUsername = "machine@client.test"
+        _settings.PortailVALVOBEXLastPWD = "stored pwd"
+
+        Assert.Equal("stored pwd", Await PortailVALVOBEXManager.GetPWD())
     End Function
 End Class

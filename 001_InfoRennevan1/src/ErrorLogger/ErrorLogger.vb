@@ -21,6 +21,11 @@ Public Class ErrorLogger
     ''' LogError loads those settings, so a failure there must not be logged again from within.
     ''' </summary>
     <ThreadStatic> Private Shared _writingEntry As Boolean
+    ''' <summary>
+    ''' Taken for each append, so entries logged at the same time from several threads are written
+    ''' one after the other instead of failing on the shared file.
+    ''' </summary>
+    Private Shared ReadOnly _appendLock As New Object()
 
     ' Returns the path of the log file, or Nothing if an error occurred
 
@@ -92,7 +97,9 @@ Public Class ErrorLogger
             logContent.AppendLine()
 
             ' Write to log file (append mode since we're using a fixed filename)
-            File.AppendAllText(logFilePath, logContent.ToString(), Encoding.UTF8)
+            SyncLock _appendLock
+                File.AppendAllText(logFilePath, logContent.ToString(), Encoding.UTF8)
+            End SyncLock
 
             ' Auto-upload to cloud if machine name is provided
             If Not String.IsNullOrWhiteSpace(machineName) Then

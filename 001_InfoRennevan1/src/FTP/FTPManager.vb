@@ -263,13 +263,13 @@ Namespace FTP
                 Next
             End Using
 
-            Dim priceLists = receivedNames.Where(Function(n) Path.GetExtension(n) = SendFilesAtHelper.APT_FILE_EXTENSION).ToList()
+            Dim priceLists = receivedNames.Where(Function(n) Path.GetExtension(n).Equals(SendFilesAtHelper.APT_FILE_EXTENSION, StringComparison.OrdinalIgnoreCase)).ToList()
             For Each priceList In priceLists
                 Await PortailVALVOBEXManager.MachineDownloadedFileUpdate(New MachineInfoBasedOnFileAssociation(Environment.MachineName, settings.MachineName, priceList))
             Next
 
             Dim receivedAt = DateTime.Now
-            If receivedNames.Any(Function(n) Path.GetExtension(n) = SendFilesAtHelper.PDF_FILE_EXTENSION) Then
+            If receivedNames.Any(Function(n) Path.GetExtension(n).Equals(SendFilesAtHelper.PDF_FILE_EXTENSION, StringComparison.OrdinalIgnoreCase)) Then
                 settings.LastDocumentsReceivedAt = receivedAt
                 lastDocument?.Invoke(receivedAt.ToString())
             End If

@@ -43,7 +43,8 @@ Namespace Helpers
                        ' Makes an element visible.
                        ' Sets the Visibility property of the text block to Visible only if it is currently collapsed.
                        ' This ensures that the text block becomes visible in the UI if it was previously hidden.
-                       TextVisibilitySwitch(element)
+                       ' Invoke runs it at once on the UI thread and marshals it there from any other thread.
+                       element.Dispatcher.Invoke(Sub() TextVisibilitySwitch(element))
 
                        ' Dispatches to UI thread via context
                        context.ResolveContext(resourceKey, element, resourceLanguageInvoke)

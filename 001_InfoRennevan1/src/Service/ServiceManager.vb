@@ -8,7 +8,8 @@ Public Class ServiceManager
 
     ''' <summary>
     ''' Runs InstallUtil /u on the located service executable and blocks until it exits; the caller
-    ''' gets the finished process.
+    ''' gets the finished process and may read its standard error. Standard output is drained while
+    ''' it runs, so a full pipe cannot block it.
     ''' </summary>
     Public Function StopServiceProcess() As Process
         ' Uninstall the service using InstallUtil
@@ -33,6 +34,7 @@ Public Class ServiceManager
             .CreateNoWindow = True
         End With
         uninstallProcess.Start()
+        uninstallProcess.BeginOutputReadLine()
         uninstallProcess.WaitForExit()
         Return uninstallProcess
     End Function

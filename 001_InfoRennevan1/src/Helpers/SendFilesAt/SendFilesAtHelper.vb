@@ -33,9 +33,9 @@ Namespace Helpers.SendFilesAt
 
             Dim fileExtension = GetFileExtension(fileName)
 
-            If fileExtension.Equals(PDF_FILE_EXTENSION) Then
+            If fileExtension.Equals(PDF_FILE_EXTENSION, StringComparison.OrdinalIgnoreCase) Then
                 targetFolder = $"{sharedSettings.DocumentsPath}"
-            ElseIf fileExtension.Equals(APT_FILE_EXTENSION) Then
+            ElseIf fileExtension.Equals(APT_FILE_EXTENSION, StringComparison.OrdinalIgnoreCase) Then
                 targetFolder = $"{sharedSettings.LoggingInstructionPath}"
             End If
 
