@@ -293,24 +293,29 @@ Public Class InfoRennevanBackgroundService
 
     Private Sub ScheduleRetryIfNeeded()
         Try
-            If _lastUploadSucceeded Then
-                If _retryTimer IsNot Nothing Then
-                    _retryTimer.Dispose()
-                    _retryTimer = Nothing
-                End If
-            Else
-                ' Minutes to milliseconds, e.g. 5 gives 300000. The interval must stay at or below
-                ' 35791 minutes to fit in an Integer.
-                Dim retryDelayMs = _retryInterval * 60 * 1000
-                If _retryTimer IsNot Nothing Then
-                    ' Reusing the one retry timer means repeated failures push the retry out
-                    ' rather than stacking several timers.
-                    _retryTimer.Change(retryDelayMs, Timeout.Infinite)
+            ' Under the lock OnStop disposes the timers with, and not once it has begun, so no
+            ' retry timer outlives the stop.
+            SyncLock _timerLock
+                If _stopping Then Return
+                If _lastUploadSucceeded Then
+                    If _retryTimer IsNot Nothing Then
+                        _retryTimer.Dispose()
+                        _retryTimer = Nothing
+                    End If
                 Else
-                    _retryTimer = New Timer(AddressOf PerformUpload, Nothing, retryDelayMs, Timeout.Infinite)
+                    ' Minutes to milliseconds, e.g. 5 gives 300000. The interval must stay at or below
+                    ' 35791 minutes to fit in an Integer.
+                    Dim retryDelayMs = _retryInterval * 60 * 1000
+                    If _retryTimer IsNot Nothing Then
+                        ' Reusing the one retry timer means repeated failures push the retry out
+                        ' rather than stacking several timers.
+                        _retryTimer.Change(retryDelayMs, Timeout.Infinite)
+                    Else
+                        _retryTimer = New Timer(AddressOf PerformUpload, Nothing, retryDelayMs, Timeout.Infinite)
+                    End If
+                    LogMessage($"Upload failed, will retry in {_retryInterval} minutes")
                 End If
-                LogMessage($"Upload failed, will retry in {_retryInterval} minutes")
-            End If
+            End SyncLock
         Catch ex As Exception
             LogMessage($"Error scheduling retry: {ex.Message}")
             ErrorLogger.ErrorLogger.LogError(ex, "Service ScheduleRetryIfNeeded", "")
@@ -358,11 +363,15 @@ Public Class InfoRennevanBackgroundService
         If _stopping Then Return
 
         ' Both the debounce and the retry timer call this method, and an overlapping call is
-        ' skipped rather than queued.
-        If _isUploading Then
-            LogMessage("Upload already in progress, skipping this cycle")
-            Return
-        End If
+        ' skipped rather than queued. The flag is tested and set under the lock, before the
+        ' licence check, so two timers firing together cannot both pass.
+        SyncLock _timerLock
+            If _isUploading Then
+                LogMessage("Upload already in progress, skipping this cycle")
+                Return
+            End If
+            _isUploading = True
+        End SyncLock
 
         _amountFilesUploaded = 0
         Dim validLicence As Boolean = True
@@ -380,8 +389,6 @@ Public Class InfoRennevanBackgroundService
             Dim settings = SharedSettings.Load()
             Try
                 Try
-                    _isUploading = True
-
                     Dim funnelPath = settings.SelectedPath
                     Dim isFolder = settings.IsFolder
                     Dim machineName As String = settings.MachineName
@@ -500,6 +507,7 @@ Public Class InfoRennevanBackgroundService
         Else
             ' A licence failure also schedules a retry, which runs PerformUpload again even when
             ' no new file has arrived.
+            _isUploading = False
             _lastUploadSucceeded = False
             ScheduleRetryIfNeeded()
         End If
