@@ -56,7 +56,8 @@ Public Class SharedSettings
             Dim configPath = GetSharedConfigPath()
             If File.Exists(configPath) Then
                 Dim json = File.ReadAllText(configPath)
-                Return JsonConvert.DeserializeObject(Of SharedSettings)(json)
+                ' An empty file or a JSON null deserializes to Nothing, which gives the defaults too.
+                Return If(JsonConvert.DeserializeObject(Of SharedSettings)(json), New SharedSettings())
             End If
         Catch ex As Exception
             ErrorLogger.ErrorLogger.LogError(ex, "SharedSettings Load", "")

@@ -86,11 +86,10 @@ Public Class MainWindow
 
                 ' Arrêter et redémarrer les différents services InfoRennevan.
                 Try
-                    ' Only InvalidOperationException is reported to the user here. Any other
-                    ' exception goes to the outer catch, which skips the Closing handler below and
-                    ' leaves isInitializing True.
+                    ' Any failure of the restart is reported to the user here, so the Closing
+                    ' handler below is still attached and isInitializing is reset.
                     _serviceManager.RestartAction(0)
-                Catch ex As InvalidOperationException
+                Catch ex As Exception
                     LogError(ex, ex.Message, GetMachineNameForLogging())
                     MessageBox.Show(String.Format(GetLocalizedString("ErrorStartingService"), GetLocalizedString("ServiceUnableToStartMsg")),
                                 GetLocalizedString("Error"),
@@ -108,8 +107,10 @@ Public Class MainWindow
             End If
             isInitializing = False
         Catch ex As Exception
-            ' Only logs. The window may be left partly set up, with no message shown.
+            ' Only logs. The window may be left partly set up, with no message shown, but language
+            ' changes are no longer ignored.
             LogError(ex, "An unexpected exception occured durring the application start up", GetMachineNameForLogging())
+            isInitializing = False
         End Try
     End Sub
 

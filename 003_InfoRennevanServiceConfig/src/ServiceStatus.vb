@@ -271,6 +271,9 @@ Public Class ServiceStatus
             _configView.UninstallServiceButton.IsEnabled = True
             ' End Background Service Status
         End If
+        For Each controller In serviceControllers
+            controller.Dispose()
+        Next
     End Sub
 
     Private Function GetLocalizedString(key As String) As String

@@ -48,7 +48,8 @@ Public Class SharedSettings
 
             If File.Exists(configPath) Then
                 Dim json As String = File.ReadAllText(configPath)
-                Return JsonConvert.DeserializeObject(Of SharedSettings)(json)
+                ' An empty file or a JSON null deserializes to Nothing, which gives the defaults too.
+                Return If(JsonConvert.DeserializeObject(Of SharedSettings)(json), New SharedSettings())
             End If
         Catch ex As Exception
             ErrorLogger.LogError(ex, "SharedSettings Load", "")

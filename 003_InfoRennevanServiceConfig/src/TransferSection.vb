@@ -218,6 +218,8 @@ Public Class TransferSection
             End If
 
         Catch ex As Exception
+            ErrorLogger.ErrorLogger.LogError(ex, "DownloadButton_Click", MachineHelper.GetMachineNameForLogging())
+            MessageBox.Show(ex.Message, GetLocalizedString("Error"), MessageBoxButton.OK, MessageBoxImage.Error)
             ResetProgressDownloadElementsToInitialState()
         End Try
         ' Runs after a success, an unreachable portal or a caught exception, so the bar goes back

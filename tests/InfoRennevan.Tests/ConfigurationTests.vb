@@ -71,4 +71,23 @@ Public Class ConfigurationTests
         Dim entries = appSettings.SelectNodes("add").Cast(Of XmlNode)().Select(Function(n) $"{n.Attributes("key").Value}={n.Attributes("value").Value}")
         Assert.Equal({"SelectedPath=/data/second", "MachineName=Machine01"}, entries)
     End Sub
+
+    ''' <summary>
+    ''' An interrupted save can leave the shared settings file empty or holding a JSON null.
+    ''' </summary>
+    <Fact>
+    Public Sub SharedSettingsLoad_OfAnEmptyOrNullFile_GivesDefaults()
+        Dim configPath = Info_Rennevan_1.SharedSettings.GetConfigurationPath()
+        Dim stored = If(File.Exists(configPath), File.ReadAllText(configPath), Nothing)
+        Try
+            For Each content In {"", "null"}
+                File.WriteAllText(configPath, content)
+
+                Assert.Equal("Auto", Info_Rennevan_1.SharedSettings.Load().ServiceMode)
+                Assert.Equal("Auto", Info_Rennevan_ServiceConfig.SharedSettings.Load().ServiceMode)
+            Next
+        Finally
+            If stored Is Nothing Then File.Delete(configPath) Else File.WriteAllText(configPath, stored)
+        End Try
+    End Sub
 End Class

@@ -117,26 +117,30 @@ Namespace Service
                 End If
 
                 ' Install service
-                Dim installProcess As New Process()
-                installProcess.StartInfo.FileName = installUtil
-                ' Quoted so a path with spaces reaches InstallUtil as a single argument.
-                installProcess.StartInfo.Arguments = $"""{servicePath}"""
-                installProcess.StartInfo.UseShellExecute = False
-                installProcess.StartInfo.RedirectStandardOutput = True
-                installProcess.StartInfo.RedirectStandardError = True
-                installProcess.StartInfo.CreateNoWindow = True
-                installProcess.Start()
-                installProcess.WaitForExit()
-
-                If installProcess.ExitCode = 0 Then
-                    _configView _
-                        .RefreshServiceStatus()
-                Else
+                Using installProcess As New Process()
+                    installProcess.StartInfo.FileName = installUtil
+                    ' Quoted so a path with spaces reaches InstallUtil as a single argument.
+                    installProcess.StartInfo.Arguments = $"""{servicePath}"""
+                    installProcess.StartInfo.UseShellExecute = False
+                    installProcess.StartInfo.RedirectStandardOutput = True
+                    installProcess.StartInfo.RedirectStandardError = True
+                    installProcess.StartInfo.CreateNoWindow = True
+                    installProcess.Start()
+                    ' Both streams are read while it runs, so a full pipe cannot block it.
+                    installProcess.BeginOutputReadLine()
                     Dim errorOutput As String = installProcess.StandardError.ReadToEnd()
-                End If
+                    installProcess.WaitForExit()
+
+                    If installProcess.ExitCode = 0 Then
+                        _configView _
+                            .RefreshServiceStatus()
+                    Else
+                        Throw New InvalidOperationException($"InstallUtil exited with code {installProcess.ExitCode}: {errorOutput}")
+                    End If
+                End Using
             Catch ex As Exception
-                ' Errors are logged and swallowed; callers learn the outcome only through
-                ' ServiceExists.
+                ' Errors, a failed install among them, are logged and swallowed; callers learn the
+                ' outcome only through ServiceExists.
                 ErrorLogger.LogError(ex, "InstallService_Click", GetMachineNameForLogging())
             End Try
 
@@ -145,7 +149,8 @@ Namespace Service
 
         ''' <summary>
         ''' Runs InstallUtil /u on the located executable and returns the exited Process so the
-        ''' caller can read ExitCode and the redirected streams.
+        ''' caller can read ExitCode and the redirected standard error. Standard output is drained
+        ''' while it runs, so a full pipe cannot block it.
         ''' </summary>
         Public Function StopServiceProcess() As Process
             ' Find service executable
@@ -170,6 +175,7 @@ Namespace Service
                 .CreateNoWindow = True
             End With
             uninstallProcess.Start()
+            uninstallProcess.BeginOutputReadLine()
             uninstallProcess.WaitForExit()
             Return uninstallProcess
         End Function
@@ -241,15 +247,16 @@ Namespace Service
                 StopService()
 
                 ' Step 2: Kill the Service
-                Dim uninstallProcess As Process = KillProcess()
+                Using uninstallProcess As Process = KillProcess()
 
-                ' Step 3: Handle result
-                If uninstallProcess.ExitCode = 0 Then
-                    SucessHandler.Invoke()
-                Else
-                    Dim errorOutput As String = uninstallProcess.StandardError.ReadToEnd()
-                    FailureHandler.Invoke(errorOutput)
-                End If
+                    ' Step 3: Handle result
+                    If uninstallProcess.ExitCode = 0 Then
+                        SucessHandler.Invoke()
+                    Else
+                        Dim errorOutput As String = uninstallProcess.StandardError.ReadToEnd()
+                        FailureHandler.Invoke(errorOutput)
+                    End If
+                End Using
 
             Catch ex As Exception
                 ErrorLogger.LogError(ex, "UninstallService_Click", GetMachineNameForLogging())
@@ -280,6 +287,7 @@ Namespace Service
                 .CreateNoWindow = True
             End With
             uninstallProcess.Start()
+            uninstallProcess.BeginOutputReadLine()
             uninstallProcess.WaitForExit()
 
             Return uninstallProcess

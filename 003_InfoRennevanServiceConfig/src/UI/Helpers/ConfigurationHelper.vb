@@ -10,7 +10,7 @@ Public Class ConfigurationHelper
         ''' <summary>
         ''' Initializes the configuration from the shared settings file.
         ''' </summary>
-        Public Shared Sub InitializeConfiguration(SelectedPathTextBox As TextBox, isFolder As Boolean, MachineNameTextBox As TextBox, PwdFileTextBox As TextBox, ListePrixTextBox As TextBox, DocumentsTxtBox As TextBox)
+        Public Shared Sub InitializeConfiguration(SelectedPathTextBox As TextBox, ByRef isFolder As Boolean, MachineNameTextBox As TextBox, PwdFileTextBox As TextBox, ListePrixTextBox As TextBox, DocumentsTxtBox As TextBox)
             ' Any exception ends loading silently, and text boxes filled before it keep their new
             ' values.
             Try

@@ -80,11 +80,13 @@ Public Class UIContentController
     End Sub
 
     ''' <summary>
-    ''' Only the transfer section, or both the status and transfer sections for All, get the
-    ''' sub-section; each refreshes only the sub-sections it knows.
+    ''' The status or the transfer section, or both for All, get the sub-section; each refreshes
+    ''' only the sub-sections it knows.
     ''' </summary>
     Public Sub RefreshBy(section As SectionCategory.InterfaceSection, subSection As Info_Rennevan_1.UISubSections)
         Select Case section
+            Case SectionCategory.InterfaceSection.serviceStatus
+                _serviceStatusSection.RefreshSubSection(subSection)
             Case SectionCategory.InterfaceSection.transfer
                 _transferSection.RefreshSubSection(subSection)
             Case SectionCategory.InterfaceSection.All
