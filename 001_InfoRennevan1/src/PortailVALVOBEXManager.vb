@@ -33,12 +33,12 @@ Public Class PortailVALVOBEXManager
     ''' DataLocation change also clears it, which forces a new client-specific token.
     ''' </summary>
     Shared Sub New()
-        AddHandler My.Settings.Default.PropertyChanged,
+        AddHandler My.Settings.PropertyChanged,
             Sub(sender As Object, args As System.ComponentModel.PropertyChangedEventArgs)
                 If args.PropertyName = "PortailVALVOBEXUsername" OrElse args.PropertyName = "PortailVALVOBEXPassword" Then
                     _httpClient.DefaultRequestHeaders.Authorization = Nothing
                 End If
-                If My.Settings.Default.PortailVALVOBEXUsername.ToLower = "admin@portal.example" AndAlso args.PropertyName = "DataLocation" Then
+                If My.Settings.PortailVALVOBEXUsername.ToLower = "admin@portal.example" AndAlso args.PropertyName = "DataLocation" Then
                     _httpClient.DefaultRequestHeaders.Authorization = Nothing
                 End If
             End Sub
@@ -111,7 +111,7 @@ Public Class PortailVALVOBEXManager
     ''' </summary>
     Public Shared ReadOnly Property Host As String
         Get
-            Dim environmentName As String = My.Settings.Default.PortailVALVOBEXEnvironment
+            Dim environmentName As String = My.Settings.PortailVALVOBEXEnvironment
             Dim parsed As Environment
             If Not [Enum].TryParse(environmentName, True, parsed) Then Return environmentName
             Return PortailVALVOBEXManager.Host(parsed)
@@ -125,9 +125,9 @@ Public Class PortailVALVOBEXManager
     Public Shared Sub SetHostByKeyword(keyword As String)
         Select Case keyword
             Case DEV_KEYWORD
-                My.Settings.Default.PortailVALVOBEXEnvironment = Environment.Dev.ToString()
+                My.Settings.PortailVALVOBEXEnvironment = Environment.Dev.ToString()
             Case PROD_KEYWORD
-                My.Settings.Default.PortailVALVOBEXEnvironment = Environment.Prod.ToString()
+                My.Settings.PortailVALVOBEXEnvironment = Environment.Prod.ToString()
         End Select
     End Sub
 
@@ -201,7 +201,7 @@ Public Class PortailVALVOBEXManager
     ''' contacted.
     ''' </summary>
     Public Shared Function IsPortailVALVOBEXLoginValid() As Boolean
-        If String.IsNullOrEmpty(My.Settings.Default.PortailVALVOBEXUsername) OrElse String.IsNullOrEmpty(My.Settings.Default.PortailVALVOBEXPassword) Then
+        If String.IsNullOrEmpty(My.Settings.PortailVALVOBEXUsername) OrElse String.IsNullOrEmpty(My.Settings.PortailVALVOBEXPassword) Then
             Return False
         End If
 
@@ -297,7 +297,7 @@ Public Class PortailVALVOBEXManager
     End Function
 
     Public Shared Async Function SetupToken() As Task
-        Await SetupToken(My.Settings.Default.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.Default.PortailVALVOBEXPassword))
+        Await SetupToken(My.Settings.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.PortailVALVOBEXPassword))
     End Function
 
     Private Shared Async Function GetToken(username As String, password As String) As Task(Of String)
@@ -386,8 +386,8 @@ Public Class PortailVALVOBEXManager
             Try
                 Await SetupToken()
             Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex.InnerException Is HttpRequestException
-                If Not String.IsNullOrEmpty(My.Settings.Default.PortailVALVOBEXLastPWD) Then
-                    Return My.Settings.Default.PortailVALVOBEXLastPWD
+                If Not String.IsNullOrEmpty(My.Settings.PortailVALVOBEXLastPWD) Then
+                    Return My.Settings.PortailVALVOBEXLastPWD
                 Else
                     Throw
                 End If
@@ -404,7 +404,7 @@ Public Class PortailVALVOBEXManager
                 Case HttpStatusCode.OK
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
                     ' Each successful fetch overwrites the fallback value returned above.
-                    My.Settings.Default.PortailVALVOBEXLastPWD = responseBody
+                    My.Settings.PortailVALVOBEXLastPWD = responseBody
                     Return responseBody
                 Case HttpStatusCode.Forbidden
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
@@ -433,7 +433,7 @@ Public Class PortailVALVOBEXManager
     ''' </summary>
     Public Shared Async Function GetClientPWD(clientID As String, Optional environmentOverride As Environment? = Nothing) As Task(Of String)
 
-        Dim token = Await GetToken(My.Settings.Default.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.Default.PortailVALVOBEXPassword))
+        Dim token = Await GetToken(My.Settings.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.PortailVALVOBEXPassword))
         Dim clientToken = Await GetClientSpecificToken(token, clientID)
 
 
@@ -530,7 +530,7 @@ Public Class PortailVALVOBEXManager
     ''' here.
     ''' </summary>
     Public Shared Async Function GetClients(host As String) As Task(Of List(Of Client))
-        Return Await GetClients(My.Settings.Default.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.Default.PortailVALVOBEXPassword), host)
+        Return Await GetClients(My.Settings.PortailVALVOBEXUsername, DecryptStringToPlain(My.Settings.PortailVALVOBEXPassword), host)
     End Function
 
     Private Shared Async Function GetClients(username As String, password As String, host As String) As Task(Of List(Of Client))

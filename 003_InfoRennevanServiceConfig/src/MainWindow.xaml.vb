@@ -3,7 +3,6 @@ Imports System.Windows
 Imports System.Windows.Automation
 Imports System.Windows.Controls
 Imports GSFLicense
-Imports Info_Rennevan_ServiceConfig.AutoUpdateManager
 Imports Info_Rennevan_ServiceConfig.Localization
 Imports Info_Rennevan_ServiceConfig.Service
 Imports Info_Rennevan_1

@@ -3,7 +3,6 @@ Imports System.Text
 Imports System.Threading.Tasks
 Imports Info_Rennevan_1.FTP
 Imports Info_Rennevan_1.Helpers
-Imports Info_Rennevan_1.Workflow_Fuctions.Configurations
 
 Namespace ErrorLogger
 Public Class ErrorLogger
