@@ -76,7 +76,7 @@ Public Class mainWindow
             Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(pwdFilePath)
 
             ' Build the remote path
-            Dim relativeTarget As String = $"{"/HPR"}/{machineName}"
+            Dim relativeTarget As String = $"{REMOTE_HPR_FOLDER}/{machineName}"
 
             ' Create cancellation token for upload
             Dim cancelToken As New CancellationTokenSource()

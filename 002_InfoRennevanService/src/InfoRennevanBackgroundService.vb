@@ -439,7 +439,7 @@ Public Class InfoRennevanBackgroundService
                     FTPManager.SetLocalPwdFilePath(pwdFile)
 
                     Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(pwdFile)
-                    Dim remoteDir = $"/HPR/{machineName}"
+                    Dim remoteDir = $"{REMOTE_HPR_FOLDER}/{machineName}"
 
                     Dim cts As New CancellationTokenSource()
                     Dim lastLoggedDecile As Integer = 0

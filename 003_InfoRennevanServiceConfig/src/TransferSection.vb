@@ -258,7 +258,7 @@ Public Class TransferSection
             FTPManager.SetLocalPwdFilePath(pwdFilePath)
             Dim clientName As String = VALVOBEXClientConfigManager.GetClientNameFromPwdFile(pwdFilePath)
             ' For machine name "M12" this gives "/HPR/M12".
-            Dim destinationDirectory As String = $"{"/HPR"}/{machineName}"
+            Dim destinationDirectory As String = $"{REMOTE_HPR_FOLDER}/{machineName}"
             Dim cancellationTokenSource As CancellationTokenSource = New CancellationTokenSource()
             ' Must be called on the UI thread because it sets Value directly. The empty Invoke at
             ' Background priority waits for higher-priority work such as rendering, so the bar
@@ -294,7 +294,7 @@ Public Class TransferSection
                 ' "C:\Prod/Listes".
                 Dim currentMonthFilePath As String =
                         FileSearchHelper.GetPathCurrentMachineLogFile(clientName, machineName,
-                                                                      $"{selectedPath}/{"Listes"}")
+                                                                      $"{selectedPath}/Listes")
 
                 ' When no log file is found for the current month, the last-send date is left
                 ' unchanged and nothing is saved.

@@ -265,7 +265,7 @@ Public Class ErrorLogger
 
         Try
             ' Define the upload path for error logs under the logs subfolder
-            Dim uploadPath As String = $"/HPR/{sanitizedMachineName}/logs"
+            Dim uploadPath As String = $"{REMOTE_HPR_FOLDER}/{sanitizedMachineName}/{LOGS_SUBFOLDER}"
 
             ' Upload the log file to cloud storage
             Await FTPManager.UploadFile(logFilePath, uploadPath, Nothing, Nothing, True, "", "", "", "")

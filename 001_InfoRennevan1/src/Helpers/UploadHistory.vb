@@ -121,7 +121,7 @@ Namespace Helpers
                 End If
 
                 ' Set target location
-                Dim target As String = $"/HPR/{s_machine_name}"
+                Dim target As String = $"{REMOTE_HPR_FOLDER}/{s_machine_name}"
 
                 Await FTPManager.UploadFile(historyFile, target, Nothing, Nothing, True, "", "", "", "")
                 Return True

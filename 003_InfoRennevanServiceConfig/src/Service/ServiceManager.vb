@@ -17,7 +17,7 @@ Namespace Service
         ''' InstallService uses only this 64-bit path and returns without installing if it is
         ''' absent; the uninstall routines also try the 32-bit folder.
         ''' </summary>
-        Private installUtil As String = $"C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
+        Private installUtil As String = "C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
         Public Sub New(configView As MainWindow)
             _configView = configView
         End Sub
@@ -158,10 +158,10 @@ Namespace Service
             Dim servicePath As String = configFilePath.Replace(".config", "")
 
             ' First, try to uninstall the service
-            Dim installUtil As String = $"C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
+            Dim installUtil As String = "C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
             ' Falls back to the 32-bit Framework folder.
             If Not File.Exists(installUtil) Then
-                installUtil = $"C:\Windows\Microsoft.NET\Framework\v4.0.30319\InstallUtil.exe"
+                installUtil = "C:\Windows\Microsoft.NET\Framework\v4.0.30319\InstallUtil.exe"
             End If
 
 
@@ -272,9 +272,9 @@ Namespace Service
             FindServiceFiles()
             ' First, try to uninstall the service
             Dim servicePath As String = GetConfigPath().Replace(".config", "")
-            Dim installUtil As String = $"C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
+            Dim installUtil As String = "C:\Windows\Microsoft.NET\Framework64\v4.0.30319\InstallUtil.exe"
             If Not File.Exists(installUtil) Then
-                installUtil = $"C:\Windows\Microsoft.NET\Framework\v4.0.30319\InstallUtil.exe"
+                installUtil = "C:\Windows\Microsoft.NET\Framework\v4.0.30319\InstallUtil.exe"
             End If
 
             Dim uninstallProcess As New Process()
