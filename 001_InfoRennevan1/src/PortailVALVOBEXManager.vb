@@ -336,10 +336,10 @@ Public Class PortailVALVOBEXManager
         Dim host As String = PortailVALVOBEXManager.Host
         Dim uri As New Uri($"https://{host}/api/Auth/requestClient?client=" & client)
 
-        Using _requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
-            _requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
+        Using requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
+            requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-            Dim response = Await _httpClient.SendAsync(_requestMessage)
+            Dim response = Await _httpClient.SendAsync(requestMessage)
             Select Case response.StatusCode
                 Case HttpStatusCode.OK
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
@@ -397,9 +397,9 @@ Public Class PortailVALVOBEXManager
         Dim host As String = PortailVALVOBEXManager.Host
         Dim uri As New Uri($"https://{host}/api/Auth/getPWD")
 
-        Using _requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
+        Using requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
 
-            Dim response = Await _httpClient.SendAsync(_requestMessage)
+            Dim response = Await _httpClient.SendAsync(requestMessage)
             Select Case response.StatusCode
                 Case HttpStatusCode.OK
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
@@ -445,10 +445,10 @@ Public Class PortailVALVOBEXManager
         End If
         Dim uri As New Uri($"https://{host}/api/Auth/getPWD")
 
-        Using _requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
-            _requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", clientToken)
+        Using requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
+            requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", clientToken)
 
-            Dim response = Await _httpClient.SendAsync(_requestMessage)
+            Dim response = Await _httpClient.SendAsync(requestMessage)
             Select Case response.StatusCode
                 Case HttpStatusCode.OK
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
@@ -501,10 +501,10 @@ Public Class PortailVALVOBEXManager
 
             uri = New Uri($"https://{PortailVALVOBEXManager.Host(environment)}/api/Auth/getPWD")
 
-            Using _requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
-                _requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", payload)
+            Using requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
+                requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", payload)
 
-                response = Await _httpClient.SendAsync(_requestMessage)
+                response = Await _httpClient.SendAsync(requestMessage)
                 Select Case response.StatusCode
                     Case HttpStatusCode.OK
                         Return
@@ -518,7 +518,7 @@ Public Class PortailVALVOBEXManager
                 End Select
             End Using
 
-        Catch ex2 As ApplicationException
+        Catch ex As ApplicationException
             Throw
         Catch ex As Exception
             Throw New ApplicationException
@@ -559,10 +559,10 @@ Public Class PortailVALVOBEXManager
 
             uri = New Uri($"https://{host}/api/Clients/getClients")
 
-            Using _requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
-                _requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", payload)
+            Using requestMessage As New HttpRequestMessage(HttpMethod.Get, uri)
+                requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", payload)
 
-                response = Await _httpClient.SendAsync(_requestMessage)
+                response = Await _httpClient.SendAsync(requestMessage)
                 Select Case response.StatusCode
                     Case HttpStatusCode.OK
                         Dim responseBody As String = Await response.Content.ReadAsStringAsync()
@@ -579,7 +579,7 @@ Public Class PortailVALVOBEXManager
                 End Select
             End Using
 
-        Catch ex2 As ApplicationException
+        Catch ex As ApplicationException
             Throw
         Catch ex As Exception
             Throw New ApplicationException
@@ -599,10 +599,10 @@ Public Class PortailVALVOBEXManager
         ' Pairs are joined as given. For example, {a=1, b=2} gives "?a=1&b=2".
         Dim uri As New Uri($"https://{host}/api/Dashboard/ValvobexLogEvents/setSettings" & "?" & String.Join("&", parameters.Select(Function(v) $"{v.Key}={v.Value}")))
 
-        Using _requestMessage As New HttpRequestMessage(HttpMethod.Post, uri)
+        Using requestMessage As New HttpRequestMessage(HttpMethod.Post, uri)
 
             Try
-                Dim response = Await _httpClient.SendAsync(_requestMessage)
+                Dim response = Await _httpClient.SendAsync(requestMessage)
 
                 Select Case response.StatusCode
                     Case HttpStatusCode.Forbidden

@@ -389,13 +389,13 @@ Public Class InfoRennevanBackgroundService
             Dim settings = SharedSettings.Load()
             Try
                 Try
-                    Dim funnelPath = settings.SelectedPath
+                    Dim selectedPath = settings.SelectedPath
                     Dim isFolder = settings.IsFolder
                     Dim machineName As String = settings.MachineName
                     Dim pwdFile = settings.PwdFilePath
 
-                    If String.IsNullOrEmpty(funnelPath) Then
-                        funnelPath = ConfigurationManager.AppSettings("SelectedPath")
+                    If String.IsNullOrEmpty(selectedPath) Then
+                        selectedPath = ConfigurationManager.AppSettings("SelectedPath")
                     End If
 
                     If String.IsNullOrEmpty(machineName) Then
@@ -406,7 +406,7 @@ Public Class InfoRennevanBackgroundService
                         pwdFile = ConfigurationManager.AppSettings("PwdFilePath")
                     End If
 
-                    If String.IsNullOrEmpty(funnelPath) OrElse String.IsNullOrEmpty(machineName) OrElse String.IsNullOrEmpty(pwdFile) Then
+                    If String.IsNullOrEmpty(selectedPath) OrElse String.IsNullOrEmpty(machineName) OrElse String.IsNullOrEmpty(pwdFile) Then
                         LogMessage("Service configuration incomplete. Please configure SelectedPath, MachineName, and PwdFilePath")
                         _lastUploadSucceeded = False
                         ScheduleRetryIfNeeded()
@@ -415,15 +415,15 @@ Public Class InfoRennevanBackgroundService
                         Return
                     End If
 
-                    If isFolder AndAlso Not Directory.Exists(funnelPath) Then
-                        LogMessage($"Selected folder does not exist: {funnelPath}")
+                    If isFolder AndAlso Not Directory.Exists(selectedPath) Then
+                        LogMessage($"Selected folder does not exist: {selectedPath}")
                         _lastUploadSucceeded = False
                         ScheduleRetryIfNeeded()
                         Return
                     End If
 
-                    If Not isFolder AndAlso Not File.Exists(funnelPath) Then
-                        LogMessage($"Selected file does not exist: {funnelPath}")
+                    If Not isFolder AndAlso Not File.Exists(selectedPath) Then
+                        LogMessage($"Selected file does not exist: {selectedPath}")
                         _lastUploadSucceeded = False
                         ScheduleRetryIfNeeded()
                         Return
@@ -455,7 +455,7 @@ Public Class InfoRennevanBackgroundService
                                                                 End Sub
 
                     If isFolder Then
-                        pendingFiles = GetReadyFilesForUpload(funnelPath)
+                        pendingFiles = GetReadyFilesForUpload(selectedPath)
                         ' An empty ready set counts as success, so the Finally block disposes any
                         ' pending retry timer.
                         If pendingFiles.Count = 0 Then
@@ -467,12 +467,12 @@ Public Class InfoRennevanBackgroundService
                         For Each singleFile In pendingFiles
                             ' Uploads run one at a time. An exception aborts the rest of the batch
                             ' and leaves every file in it pending.
-                            Await FTPManager.UploadFile(singleFile, remoteDir, progressHandler, cts.Token, False, machineName, clientName, funnelPath, funnelPath)
+                            Await FTPManager.UploadFile(singleFile, remoteDir, progressHandler, cts.Token, False, machineName, clientName, selectedPath, selectedPath)
                             _amountFilesUploaded += 1
                         Next
-                        Await FTPManager.CleanupSkippedFilesInFolder(funnelPath, remoteDir)
+                        Await FTPManager.CleanupSkippedFilesInFolder(selectedPath, remoteDir)
                     Else
-                        Await FTPManager.UploadFile(funnelPath, remoteDir, progressHandler, cts.Token, False, funnelPath, "", "", "")
+                        Await FTPManager.UploadFile(selectedPath, remoteDir, progressHandler, cts.Token, False, selectedPath, "", "", "")
                         _amountFilesUploaded = 1
                     End If
 
@@ -482,13 +482,13 @@ Public Class InfoRennevanBackgroundService
                         RemovePendingFiles(pendingFiles)
                     End If
 
-                Catch ex1 As ApplicationException
-                    LogMessage($"Upload failed (ApplicationException): {ex1.Message}")
-                    ErrorLogger.ErrorLogger.LogError(ex1, "Service PerformUpload - ApplicationException", settings.MachineName)
+                Catch ex As ApplicationException
+                    LogMessage($"Upload failed (ApplicationException): {ex.Message}")
+                    ErrorLogger.ErrorLogger.LogError(ex, "Service PerformUpload - ApplicationException", settings.MachineName)
                     _lastUploadSucceeded = False
-                Catch ex3 As Exception
-                    LogMessage($"Error during upload: {ex3.Message}")
-                    ErrorLogger.ErrorLogger.LogError(ex3, "Service PerformUpload", settings.MachineName)
+                Catch ex As Exception
+                    LogMessage($"Error during upload: {ex.Message}")
+                    ErrorLogger.ErrorLogger.LogError(ex, "Service PerformUpload", settings.MachineName)
                     _lastUploadSucceeded = False
                 End Try
             Finally

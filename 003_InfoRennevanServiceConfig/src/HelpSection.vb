@@ -31,8 +31,8 @@ Public Class HelpSection
         Dim appTitle As String = "Info-Rennevan"
 
         ' Extract version number from file version (e.g., 1.10.0.12 -> 1.10.0)
-        Dim filveVer As System.Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
-        Dim appVersion As String = String.Format("{0}.{1}.{2}", filveVer.Major, filveVer.Minor, filveVer.Build)
+        Dim assemblyVersion As System.Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
+        Dim appVersion As String = String.Format("{0}.{1}.{2}", assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build)
 
         ' Use a custom source image filename
         Dim sCustomImageFileName As String = "Logo (1).ico"

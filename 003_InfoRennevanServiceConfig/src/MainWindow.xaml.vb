@@ -176,19 +176,19 @@ Public Class MainWindow
 
     Private Sub SaveConfig_Click(sender As Object, e As RoutedEventArgs)
         Try
-            Dim shared_settings As SharedSettings = New SharedSettings()
+            Dim settings As SharedSettings = New SharedSettings()
             ' A refused or failed save has already shown its own message.
-            If Not _uiContentController.HandleConfigurationSave(isFolder, shared_settings) Then Return
+            If Not _uiContentController.HandleConfigurationSave(isFolder, settings) Then Return
             _uiContentController.RefreshBy(SectionCategory.InterfaceSection.All, New ClientInfo())
 
-            PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(shared_settings.PwdFilePath))
+            PortailVALVOBEXManager.SetHostByKeyword(VALVOBEXClientConfigManager.GetHostTypeFrom(settings.PwdFilePath))
 
             MessageBox.Show(GetLocalizedString("ConfigurationSavedSuccess"),
                            GetLocalizedString("Success"),
                            MessageBoxButton.OK,
                            MessageBoxImage.Information)
 
-            ' The path shown comes from the shared static location, not from shared_settings.
+            ' The path shown comes from the shared static location, not from settings.
             StatusBarText.Text = String.Format(GetLocalizedString("ConfigurationSavedTo"), SharedSettings.GetConfigurationPath())
 
         Catch ex As Exception

@@ -73,7 +73,7 @@ Public Class SystemTrayMenuSection
     ''' Requires Load to have run first. Each call adds another DoubleClick handler and replaces the
     ''' context menu, so calling it twice runs the double-click handler twice.
     ''' </summary>
-    Public Sub SetSystemTray(eShowMenuItem As EventHandler, eExitMenuIten As EventHandler, eDoubleClick As EventHandler)
+    Public Sub SetSystemTray(eShowMenuItem As EventHandler, eExitMenuItem As EventHandler, eDoubleClick As EventHandler)
         Try
             _notifyIcon.Text = GetLocalizedString("TrayTooltip")
 
@@ -94,7 +94,7 @@ Public Class SystemTrayMenuSection
             ' Exit option 
             Dim exitMenuItem As New Forms.ToolStripMenuItem()
             exitMenuItem.Text = GetLocalizedString("TrayExit")
-            AddHandler exitMenuItem.Click, eExitMenuIten
+            AddHandler exitMenuItem.Click, eExitMenuItem
             contextMenu.Items.Add(exitMenuItem)
 
             ' Set context menu

@@ -59,7 +59,7 @@ Public Class TransferSection
     ''' </summary>
     Public Sub LanguageChangeUpdate() Implements IUIActions.LanguageChangeUpdate
         _configView.SendNowButton.Content = GetLocalizedString("SendNow")
-        UpdateLastTransferedFIlesUI()
+        UpdateLastTransferredFilesUI()
         _configView.TransferGroupBox.Header = GetLocalizedString("TransferTitle")
         _configView.SendGroupBox.Header = GetLocalizedString("SendTitle")
         _configView.Download_GroupBox.Header = GetLocalizedString("ReceiveTitle")
@@ -67,7 +67,7 @@ Public Class TransferSection
     End Sub
 
     Public Sub Refresh() Implements IUIActions.Refresh
-        UpdateLastTransferedFIlesUI()
+        UpdateLastTransferredFilesUI()
     End Sub
 
     Public Sub RefreshSubSection(subSection As UISubSections) Implements IUIActions.RefreshSubSection
@@ -93,7 +93,7 @@ Public Class TransferSection
     ''' <summary>
     ''' Loads SharedSettings again on each call, so dates saved since the last refresh are shown.
     ''' </summary>
-    Private Sub UpdateLastTransferedFIlesUI()
+    Private Sub UpdateLastTransferredFilesUI()
         Dim sharedSettings As SharedSettings = SharedSettings.Load()
 
         If TransferInfoShouldBeActive(sharedSettings.LastVolumeAndConfigFileSentAt) Then

@@ -46,13 +46,13 @@ Namespace Helpers
                 Directory.CreateDirectory(listFolder)
 
                 ' Sanitize client name
-                Dim s_clientName As String = If(Not String.IsNullOrWhiteSpace(clientName),
+                Dim sanitizedClientName As String = If(Not String.IsNullOrWhiteSpace(clientName),
                              InputSanitizer.SanitizeMachineName(clientName),
                              "")
 
                 ' Create file name based on the content of the client name
-                Dim fileName As String = If(Not String.IsNullOrWhiteSpace(s_clientName),
-                              $"{s_clientName}_{sanitizedMachineName}_uploaded_files.txt",
+                Dim fileName As String = If(Not String.IsNullOrWhiteSpace(sanitizedClientName),
+                              $"{sanitizedClientName}_{sanitizedMachineName}_uploaded_files.txt",
                               $"{sanitizedMachineName}_uploaded_files.txt")
 
                 ' Set file path
@@ -88,24 +88,24 @@ Namespace Helpers
 
             Try
                 ' Create sanitized machine name
-                Dim s_machine_name = InputSanitizer.SanitizeMachineName(machineName)
+                Dim sanitizedMachineName = InputSanitizer.SanitizeMachineName(machineName)
 
                 ' Check sanitized machine name
-                If String.IsNullOrWhiteSpace(s_machine_name) Then
+                If String.IsNullOrWhiteSpace(sanitizedMachineName) Then
                     Return False
                 End If
 
                 Dim historyFilePath As String = Path.Combine(localFolderPath, "Listes")
 
                 ' Sanitize client name
-                Dim s_clientName As String = If(Not String.IsNullOrWhiteSpace(clientName),
+                Dim sanitizedClientName As String = If(Not String.IsNullOrWhiteSpace(clientName),
                               InputSanitizer.SanitizeMachineName(clientName),
                               "")
 
                 ' Create file name based on the content of the client name
-                Dim fileName As String = If(Not String.IsNullOrWhiteSpace(s_clientName),
-                                          $"{s_clientName}_{s_machine_name}_uploaded_files.txt",
-                                          $"{s_machine_name}_uploaded_files.txt")
+                Dim fileName As String = If(Not String.IsNullOrWhiteSpace(sanitizedClientName),
+                                          $"{sanitizedClientName}_{sanitizedMachineName}_uploaded_files.txt",
+                                          $"{sanitizedMachineName}_uploaded_files.txt")
 
                 Dim historyFile As String = Path.Combine(historyFilePath, fileName)
 
@@ -121,7 +121,7 @@ Namespace Helpers
                 End If
 
                 ' Set target location
-                Dim target As String = $"{REMOTE_HPR_FOLDER}/{s_machine_name}"
+                Dim target As String = $"{REMOTE_HPR_FOLDER}/{sanitizedMachineName}"
 
                 Await FTPManager.UploadFile(historyFile, target, Nothing, Nothing, True, "", "", "", "")
                 Return True

@@ -6,11 +6,11 @@ Namespace Objects
     Public Class ProgressTextAction
         Implements IUpdateAction
 
-        Public Sub ResolveContext(value As String, element As TextBlock, Optional resourceLan As Func(Of String, String) = Nothing) Implements IUpdateAction.ResolveContext
-            ' These two keys replace the whole text with a looked-up string, so resourceLan must
+        Public Sub ResolveContext(value As String, element As TextBlock, Optional resourceLanguageInvoke As Func(Of String, String) = Nothing) Implements IUpdateAction.ResolveContext
+            ' These two keys replace the whole text with a looked-up string, so resourceLanguageInvoke must
             ' be supplied.
             If value.Equals("DownloadMachineFiles") Or value.Equals("Validations") Then
-                element.Text = resourceLan.Invoke(value)
+                element.Text = resourceLanguageInvoke.Invoke(value)
                 Exit Sub
             End If
 

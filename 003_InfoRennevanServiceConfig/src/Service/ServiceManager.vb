@@ -238,10 +238,10 @@ Namespace Service
         End Sub
 
         ''' <summary>
-        ''' SucessHandler runs only on exit code 0; FailureHandler receives InstallUtil's standard
+        ''' SuccessHandler runs only on exit code 0; FailureHandler receives InstallUtil's standard
         ''' error. Exceptions are logged and then rethrown.
         ''' </summary>
-        Public Sub UninstallService(SucessHandler As Action, FailureHandler As Action(Of String))
+        Public Sub UninstallService(SuccessHandler As Action, FailureHandler As Action(Of String))
             Try
                 ' Step 1: Stop the service if it's running
                 StopService()
@@ -251,7 +251,7 @@ Namespace Service
 
                     ' Step 3: Handle result
                     If uninstallProcess.ExitCode = 0 Then
-                        SucessHandler.Invoke()
+                        SuccessHandler.Invoke()
                     Else
                         Dim errorOutput As String = uninstallProcess.StandardError.ReadToEnd()
                         FailureHandler.Invoke(errorOutput)

@@ -8,7 +8,7 @@ Namespace Helpers.Connection
     Public Class FtpConnectionHelper
 
         Private _progressChanged As Action(Of Integer)
-        Private _txtBlkHandler As Action(Of String)
+        Private _statusTextHandler As Action(Of String)
         Private helperIsSet As Boolean = True
 
         ' Constants for progress phases
@@ -24,42 +24,42 @@ Namespace Helpers.Connection
         Private Const OPENING_REMOTE_FOLDER_VALUE As Integer = 85
         Private Const SFTP_CONNECTION_READY_VALUE As Integer = 100
 
-        Public Sub New(ByVal sftpClient As SftpClient, ByVal progressChanged As Action(Of Integer), ByVal txtBlkHandler As Action(Of String))
+        Public Sub New(ByVal sftpClient As SftpClient, ByVal progressChanged As Action(Of Integer), ByVal statusTextHandler As Action(Of String))
             ' If either callback is Nothing, the helper is disabled and every action below does
             ' nothing.
-            If progressChanged Is Nothing Or txtBlkHandler Is Nothing Then
+            If progressChanged Is Nothing Or statusTextHandler Is Nothing Then
                 helperIsSet = False
                 Return
             End If
             _progressChanged = progressChanged
-            _txtBlkHandler = txtBlkHandler
+            _statusTextHandler = statusTextHandler
         End Sub
 
         Public Sub SFTP_ConnectingAction()
             If helperIsSet Then
                 _progressChanged.Invoke(CONNECTING_TO_SFTP_SERVER_VALUE)
-                _txtBlkHandler.Invoke("ConnectingToSFTP")
+                _statusTextHandler.Invoke("ConnectingToSFTP")
             End If
         End Sub
 
         Public Sub SFTP_ConnectedAction()
             If helperIsSet Then
                 _progressChanged.Invoke(CONNECTED_TO_SFTP_SERVER_VALUE)
-                _txtBlkHandler.Invoke("ConnectedToSFTP")
+                _statusTextHandler.Invoke("ConnectedToSFTP")
             End If
         End Sub
 
         Public Sub SFTP_ConnectionReadyAction()
             If helperIsSet Then
                 _progressChanged.Invoke(SFTP_CONNECTION_READY_VALUE)
-                _txtBlkHandler.Invoke("ConnectionSFTPReady")
+                _statusTextHandler.Invoke("ConnectionSFTPReady")
             End If
         End Sub
 
         Public Sub OpeningRemoteFolderAction()
             If helperIsSet Then
                 _progressChanged.Invoke(OPENING_REMOTE_FOLDER_VALUE)
-                _txtBlkHandler.Invoke("OpeningRemoteFolder")
+                _statusTextHandler.Invoke("OpeningRemoteFolder")
             End If
         End Sub
 

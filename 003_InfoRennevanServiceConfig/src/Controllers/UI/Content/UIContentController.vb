@@ -13,8 +13,8 @@ Public Class UIContentController
 
     Private _serviceStatusSection As ServiceStatus
     Private _transferSection As TransferSection
-    Private _configuration_setup As SetupSection
-    Private _configuration_help As HelpSection
+    Private _setupSection As SetupSection
+    Private _helpSection As HelpSection
     Private _languageSection As LanguageSection
     Private _serviceManagementSection As ServiceManagementSection
     Private _recentLogSection As RecentLogSection
@@ -24,8 +24,8 @@ Public Class UIContentController
     Public Sub New(localizationManager As LocalizationManager, configView As MainWindow, serviceManager As ServiceManager, initializationFlag As Boolean, languageSection As LanguageSection)
         _serviceStatusSection = New ServiceStatus(localizationManager, configView)
         _transferSection = New TransferSection(localizationManager, configView)
-        _configuration_setup = New SetupSection(localizationManager, configView, serviceManager)
-        _configuration_help = New HelpSection(localizationManager, configView)
+        _setupSection = New SetupSection(localizationManager, configView, serviceManager)
+        _helpSection = New HelpSection(localizationManager, configView)
         ' The language section is handed in, not created, so this controller and the caller work
         ' on the same instance.
         _languageSection = languageSection
@@ -39,13 +39,13 @@ Public Class UIContentController
         Return _systemTrayMenuSection.GetNotifyIcon()
     End Function
 
-    Public Sub LoadSystemTray(eShowMenuItem As EventHandler, eExitMenuIten As EventHandler, eDoubleClick As EventHandler)
+    Public Sub LoadSystemTray(eShowMenuItem As EventHandler, eExitMenuItem As EventHandler, eDoubleClick As EventHandler)
         _systemTrayMenuSection.Load()
-        _systemTrayMenuSection.SetSystemTray(eShowMenuItem, eExitMenuIten, eDoubleClick)
+        _systemTrayMenuSection.SetSystemTray(eShowMenuItem, eExitMenuItem, eDoubleClick)
     End Sub
 
     Public Sub LoadConfigurationData()
-        _configuration_setup.Load()
+        _setupSection.Load()
     End Sub
 
     Public Sub LoadRecentLogs()
@@ -102,8 +102,8 @@ Public Class UIContentController
     Public Sub LanguageChangedUpdate()
         _serviceStatusSection.LanguageChangeUpdate()
         _transferSection.LanguageChangeUpdate()
-        _configuration_setup.LanguageChangeUpdate()
-        _configuration_help.LanguageChangeUpdate()
+        _setupSection.LanguageChangeUpdate()
+        _helpSection.LanguageChangeUpdate()
         _languageSection.LanguageChangeUpdate()
         _serviceManagementSection.LanguageChangeUpdate()
         _recentLogSection.LanguageChangeUpdate()
@@ -116,7 +116,7 @@ Public Class UIContentController
     ''' caller. Returns whether the settings were saved.
     ''' </summary>
     Public Function HandleConfigurationSave(ByRef isFolder As Boolean, ByRef sharedSettings As SharedSettings) As Boolean
-        Return _configuration_setup.SaveConfigAction(isFolder, sharedSettings)
+        Return _setupSection.SaveConfigAction(isFolder, sharedSettings)
     End Function
 
     Public Sub HandleServiceStart(serviceManager As ServiceManager)
@@ -132,11 +132,11 @@ Public Class UIContentController
     End Sub
 
     Public Sub HandleSplashtopStart()
-        _configuration_help.SplashtopStartAction()
+        _helpSection.SplashtopStartAction()
     End Sub
 
     Public Sub HandleAboutPageActivation(licenseManager As LicenseManager)
-        _configuration_help.AboutPageDisplayAction(licenseManager)
+        _helpSection.AboutPageDisplayAction(licenseManager)
     End Sub
 
     ''' <summary>
