@@ -220,7 +220,6 @@ Public Class PortailVALVOBEXManager
         values.Add("MachineId", machineInfo.GetMachineID())
 
         Dim params = New FormUrlEncodedContent(values)
-        Dim result = Await params.ReadAsStringAsync()
 
         Dim response = Await _httpClient.PostAsync(uri, params)
         Select Case response.StatusCode
@@ -229,13 +228,8 @@ Public Class PortailVALVOBEXManager
                 Dim responseToken = JsonConvert.DeserializeObject(Of AuthResponse)(responseBody)
                 Return responseToken.accessToken
             Case HttpStatusCode.Unauthorized
-
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-
                 Throw New ApplicationException
             Case Else
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-
                 Throw New ApplicationException
         End Select
 
@@ -283,13 +277,8 @@ Public Class PortailVALVOBEXManager
                     Dim responseBody As String = Await response.Content.ReadAsStringAsync()
                     Dim responseToken = JsonConvert.DeserializeObject(Of AuthResponse)(responseBody)
                 Case HttpStatusCode.Unauthorized
-
-                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-
                     Throw New ApplicationException
                 Case Else
-                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-
                     Throw New ApplicationException
             End Select
         End Using
@@ -407,11 +396,6 @@ Public Class PortailVALVOBEXManager
                     My.Settings.PortailVALVOBEXLastPWD = responseBody
                     Return responseBody
                 Case HttpStatusCode.Forbidden
-                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                    ' The body is compared to a JSON-quoted string, so the quotes are part of the
-                    ' expected text.
-                    If responseBody = """Compte désactivé""" Then
-                    End If
                     Throw New ApplicationException
                 Case HttpStatusCode.Unauthorized
                     If refreshToken Then
@@ -456,9 +440,6 @@ Public Class PortailVALVOBEXManager
                 Case HttpStatusCode.Unauthorized
                     Throw New ApplicationException
                 Case HttpStatusCode.Forbidden
-                    Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                    If responseBody = """Compte désactivé""" Then
-                    End If
                     Throw New ApplicationException
                 Case Else
                     Throw New ApplicationException
@@ -509,9 +490,6 @@ Public Class PortailVALVOBEXManager
                     Case HttpStatusCode.OK
                         Return
                     Case HttpStatusCode.Forbidden
-                        Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                        If responseBody = """Compte désactivé""" Then
-                        End If
                         Throw New ApplicationException
                     Case Else
                         Throw New ApplicationException
@@ -570,9 +548,6 @@ Public Class PortailVALVOBEXManager
                         ' matching the parameter names id and name to the JSON properties.
                         Return JsonConvert.DeserializeObject(Of List(Of Client))(responseBody)
                     Case HttpStatusCode.Forbidden
-                        Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                        If responseBody = """Compte désactivé""" Then
-                        End If
                         Throw New ApplicationException
                     Case Else
                         Throw New ApplicationException
@@ -606,12 +581,8 @@ Public Class PortailVALVOBEXManager
 
                 Select Case response.StatusCode
                     Case HttpStatusCode.Forbidden
-                        Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                        If responseBody = """Compte désactivé""" Then
-                        End If
                         Throw New ApplicationException
                     Case HttpStatusCode.InternalServerError
-                        Dim responseBody As String = Await response.Content.ReadAsStringAsync()
                         Throw New ApplicationException
                     Case HttpStatusCode.OK
 

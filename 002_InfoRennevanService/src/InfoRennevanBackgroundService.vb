@@ -446,10 +446,6 @@ Public Class InfoRennevanBackgroundService
                     Dim progressHandler As Action(Of Integer) = Sub(p As Integer)
                                                                     Dim decile = Math.Max(0, Math.Min(100, p)) \ 10
                                                                     If decile > lastLoggedDecile Then
-                                                                        For d = Math.Max(1, lastLoggedDecile + 1) To Math.Min(9, decile)
-                                                                        Next
-                                                                        If decile >= 10 Then
-                                                                        End If
                                                                         lastLoggedDecile = Math.Min(decile, 10)
                                                                     End If
                                                                 End Sub

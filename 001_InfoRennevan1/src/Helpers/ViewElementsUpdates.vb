@@ -77,8 +77,7 @@ Namespace Helpers
                        Dim resolvedTitle = resourceLanguageInvoke.Invoke(title)
 
                        If extra.Length > 0 Then
-                           Dim joinedExtra = String.Join(", ", {extra})
-                           resolvedMessage = $"{resolvedMessage}: {joinedExtra}"
+                           resolvedMessage = $"{resolvedMessage}: {extra}"
                        End If
 
                        MessageBox.Show(

@@ -66,8 +66,7 @@ Namespace Service
                         ' returns False.
                         sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
                         ' The window refreshes only after an actual transition.
-                        _configView _
-                        .RefreshServiceStatus()
+                        _configView.RefreshServiceStatus()
                         _configView.RefreshManualSendStatus(False)
                     End If
                 End Using
@@ -85,8 +84,7 @@ Namespace Service
                     If sc.Status = ServiceControllerStatus.Running Then
                         sc.Stop()
                         sc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
-                        _configView _
-                        .RefreshServiceStatus()
+                        _configView.RefreshServiceStatus()
                         _configView.RefreshManualSendStatus(True)
                     End If
                 End Using
@@ -132,8 +130,7 @@ Namespace Service
                     installProcess.WaitForExit()
 
                     If installProcess.ExitCode = 0 Then
-                        _configView _
-                            .RefreshServiceStatus()
+                        _configView.RefreshServiceStatus()
                     Else
                         Throw New InvalidOperationException($"InstallUtil exited with code {installProcess.ExitCode}: {errorOutput}")
                     End If
@@ -243,13 +240,13 @@ Namespace Service
         ''' </summary>
         Public Sub UninstallService(SuccessHandler As Action, FailureHandler As Action(Of String))
             Try
-                ' Step 1: Stop the service if it's running
+                ' Stop the service if it's running
                 StopService()
 
-                ' Step 2: Kill the Service
+                ' Uninstall it
                 Using uninstallProcess As Process = KillProcess()
 
-                    ' Step 3: Handle result
+                    ' Handle the result
                     If uninstallProcess.ExitCode = 0 Then
                         SuccessHandler.Invoke()
                     Else
