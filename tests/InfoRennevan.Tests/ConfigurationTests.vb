@@ -60,7 +60,7 @@ Public Class ConfigurationTests
     <Fact>
     Public Sub UpdateOrAddSetting_AddsANewKey_AndChangesAnExistingOne()
         Dim doc As New XmlDocument()
-        doc.Load(RepoFolder("002_InfoRennevanService", "src", "App.config"))
+        doc.Load(RepoFolder("InfoRennevanService", "src", "App.config"))
         Dim appSettings = doc.SelectSingleNode("//appSettings")
         Dim manager As New ServiceManager(Nothing)
 

@@ -24,7 +24,7 @@ Public Class LocalizationTests
         {"Ready", "Ready", "Prêt"}}
 
     Private Shared Function LookedUpKeys() As List(Of String)
-        Dim src = RepoFolder("003_InfoRennevanServiceConfig", "src")
+        Dim src = RepoFolder("InfoRennevanServiceConfig", "src")
         Dim keys As New List(Of String)(RuntimeKeys)
         For Each file In Directory.GetFiles(src, "*.vb", SearchOption.AllDirectories)
             For Each m As Match In Regex.Matches(IO.File.ReadAllText(file), "(?:GetLocalizedString|GetString)\(\s*""([^""]+)""")

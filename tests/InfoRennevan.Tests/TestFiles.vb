@@ -24,7 +24,7 @@ Friend Module TestFiles
     ''' </summary>
     Friend Function RepoFolder(ParamArray parts As String()) As String
         Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(root.FullName, "003_InfoRennevanServiceConfig"))
+        Do Until Directory.Exists(Path.Combine(root.FullName, "InfoRennevanServiceConfig"))
             root = root.Parent
         Loop
         Return Path.Combine({root.FullName}.Concat(parts).ToArray())
